@@ -1,0 +1,192 @@
+Option Strict Off
+Option Explicit On
+
+Friend Class clsUnitConfig3
+	Private mUnitUserOption As Byte
+	Private mUnitUserSpeedMute As Byte
+	Private mUnitUserAlarmSpeedOverride As Byte
+	Private mUnitUserSpeedLimitOverride As Byte
+	'
+	Public Property UserOptionMode_AlarmSpeedCheckEnable() As Boolean
+		Get
+GetFunction: 
+			UserOptionMode_AlarmSpeedCheckEnable = GetBitField(mUnitUserOption, 1)
+		End Get
+		Set(ByVal Value As Boolean)
+SetProcedure: 
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, 1)
+		End Set
+	End Property
+	
+	Public Property UserOptionMode_AlarmNormalEnable() As Boolean
+		Get
+GetFunction: 
+			UserOptionMode_AlarmNormalEnable = GetBitField(mUnitUserOption, 2)
+		End Get
+		Set(ByVal Value As Boolean)
+SetProcedure: 
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, 2)
+		End Set
+	End Property
+	
+	Public Property UnitUserOptionMode_AlarmSpeedTracking() As Boolean
+		Get
+GetFunction: 
+			UnitUserOptionMode_AlarmSpeedTracking = GetBitField(mUnitUserOption, 4)
+		End Get
+		Set(ByVal Value As Boolean)
+SetProcedure: 
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, 4)
+		End Set
+	End Property
+	
+	Public Property UnitUserOptionMode_AlarmSpeedMute() As Boolean
+		Get
+GetFunction: 
+			UnitUserOptionMode_AlarmSpeedMute = GetBitField(mUnitUserOption, 8)
+		End Get
+		Set(ByVal Value As Boolean)
+SetProcedure: 
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, 8)
+		End Set
+	End Property
+	
+	Public Property UnitUserOptionMode_WarningEnable() As Boolean
+		Get
+GetFunction: 
+			UnitUserOptionMode_WarningEnable = GetBitField(mUnitUserOption, 16)
+		End Get
+		Set(ByVal Value As Boolean)
+SetProcedure: 
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, 16)
+		End Set
+	End Property
+	
+	Public Property UnitUserOptionMode_ServiceEnable() As Boolean
+		Get
+GetFunction: 
+			UnitUserOptionMode_ServiceEnable = GetBitField(mUnitUserOption, 32)
+		End Get
+		Set(ByVal Value As Boolean)
+SetProcedure: 
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, 32)
+		End Set
+	End Property
+	
+	Public Property UnitUserOptionMode_AutoSpeedLimitEnable() As Boolean
+		Get
+GetFunction: 
+			UnitUserOptionMode_AutoSpeedLimitEnable = GetBitField(mUnitUserOption, 64)
+		End Get
+		Set(ByVal Value As Boolean)
+SetProcedure: 
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, 64)
+		End Set
+	End Property
+	
+	Public Property UserOption_DemoPlayEnable() As Boolean
+		Get
+GetFunction: 
+			UserOption_DemoPlayEnable = GetBitField(mUnitUserOption, 128)
+		End Get
+		Set(ByVal Value As Boolean)
+SetProcedure: 
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, 128)
+		End Set
+	End Property
+	'=================================================
+	Public Property UserSpeedMute() As Byte
+		Get
+			UserSpeedMute = mUnitUserSpeedMute
+		End Get
+		Set(ByVal Value As Byte)
+			mUnitUserSpeedMute = Value
+		End Set
+	End Property
+	
+	Public Property AlarmSpeedOverride() As Byte
+		Get
+			AlarmSpeedOverride = mUnitUserAlarmSpeedOverride
+		End Get
+		Set(ByVal Value As Byte)
+			mUnitUserAlarmSpeedOverride = Value
+		End Set
+	End Property
+	Public Property SpeedLimitOverride() As Byte
+		Get
+			SpeedLimitOverride = mUnitUserSpeedLimitOverride
+		End Get
+		Set(ByVal Value As Byte)
+			mUnitUserSpeedLimitOverride = Value
+		End Set
+	End Property
+	Public ReadOnly Property UserOptionVersion() As Byte
+		Get
+			UserOptionVersion = 1
+		End Get
+	End Property
+	
+	Public Sub SetDefaultValue()
+		mUnitUserOption = 254
+		UserSpeedMute = 40
+		AlarmSpeedOverride = 2
+		SpeedLimitOverride = 2
+	End Sub
+	Private Function GetMyByteArray() As Byte()
+		Dim msg(16) As Byte
+		Dim UpdateOK As Boolean
+		Dim ByteCount As Integer
+		Dim crc16 As stCRC16
+		ByteCount = 0
+		ByteCount = FillByteData(msg, ConstDefine_Config3.enuMyTableFullSize, ByteCount) 'Byte 0
+		ByteCount = FillByteData(msg, ConstDefine_Config3.enuMyTableSize, ByteCount) 'Byte 1
+		ByteCount = FillByteData(msg, ConstDefine_Config3.enuMyTableVersion, ByteCount) 'Byte 2
+		
+		ByteCount = FillByteData(msg, mUnitUserOption, ByteCount) 'Byte 3
+		ByteCount = FillByteData(msg, UserSpeedMute, ByteCount) 'Byte 4
+		ByteCount = FillByteData(msg, AlarmSpeedOverride, ByteCount) 'Byte 5
+		ByteCount = FillByteData(msg, SpeedLimitOverride, ByteCount) 'Byte 6
+		crc16 = GetCRCSum(msg, 1, 6)
+		ByteCount = FillByteData(msg, crc16.mCRCSum16Hi, ByteCount)
+		ByteCount = FillByteData(msg, crc16.mCRCSum16Low, ByteCount)
+		
+		GetMyByteArray = msg
+	End Function
+	Private Sub SetMyByteArray(ByRef vData() As Byte)
+		Dim i As Integer
+		Dim ByteCount As Integer
+		Dim ByteSize As Byte
+		Dim DataVersion As Integer
+		ByteCount = 0
+		If ByteArrayLength(vData) + 1 >= 16 Then
+			ByteSize = LoadByteData(vData, ByteCount) 'Byte 0
+			ByteSize = LoadByteData(vData, ByteCount) 'Byte 1
+			If CheckCRCSum(vData, 1, ByteSize) Then
+				DataVersion = LoadByteData(vData, ByteCount) 'Byte 2
+				If DataVersion = 1 Then
+					mUnitUserOption = LoadByteData(vData, ByteCount) 'Byte 3
+					UserSpeedMute = LoadByteData(vData, ByteCount) 'Byte 4
+					AlarmSpeedOverride = LoadByteData(vData, ByteCount) 'Byte 5
+					SpeedLimitOverride = LoadByteData(vData, ByteCount) 'Byte 6
+				Else
+					ShowAbnormalMessage(3)
+				End If
+			Else
+				ShowAbnormalMessage(2)
+			End If
+		Else
+			ShowAbnormalMessage(1)
+		End If
+	End Sub
+	Private Sub ShowAbnormalMessage(ByVal vAbnormalNo As Integer)
+		MsgBox("Unit CFG3 Table abnormal : " & vAbnormalNo, MsgBoxStyle.OkOnly)
+	End Sub
+	
+	Private Sub Class_Initialize_Renamed()
+		SetDefaultValue()
+	End Sub
+	Public Sub New()
+		MyBase.New()
+		Class_Initialize_Renamed()
+	End Sub
+End Class

@@ -1,0 +1,72 @@
+Option Strict Off
+Option Explicit On
+
+Friend Class clsUnitConfigBase
+	Private mbytRandomInex As Byte
+	Private mbytForceNullBytes(63) As Byte
+	Private mbytRandomBytes(255) As Byte
+	Private mLinkSecurityCodeTable(15) As Byte
+	Private mszUnitProgramVersion As String
+	Private mCurrUnitMapVersion As String
+	
+	Public ReadOnly Property SecurityTable() As Byte()
+		Get
+			SecurityTable = mLinkSecurityCodeTable
+		End Get
+	End Property
+	Public ReadOnly Property ForceNullBytes() As Byte()
+		Get
+			ForceNullBytes = mbytForceNullBytes
+		End Get
+	End Property
+	Public ReadOnly Property RandomBytes() As Byte()
+		Get
+			RandomBytes = mbytRandomBytes
+		End Get
+	End Property
+	
+	Public Property RandomInex() As Byte
+		Get
+RandomInex_GET: 
+			RandomInex = mbytRandomInex
+		End Get
+		Set(ByVal Value As Byte)
+RandomInex_LET: 
+			mbytRandomInex = Value
+		End Set
+	End Property
+	
+	Public Property UnitProgramVersion() As String
+		Get
+UnitProgramVersion_GET: 
+			UnitProgramVersion = mszUnitProgramVersion
+		End Get
+		Set(ByVal Value As String)
+UnitProgramVersion_LET: 
+			mszUnitProgramVersion = Value
+		End Set
+	End Property
+	
+	Public Property UnitMapVersion() As String
+		Get
+UnitMapVersion_GET: 
+			UnitMapVersion = mCurrUnitMapVersion
+		End Get
+		Set(ByVal Value As String)
+UnitMapVersion_LET: 
+			mCurrUnitMapVersion = Value
+		End Set
+	End Property
+	
+	Public Sub New()
+		Dim MyRandom As New clsRandom
+		Dim TempCRCData As stCRC16
+		MyRandom.NextBytes(mbytRandomBytes)
+		MyRandom.NextBytes(mLinkSecurityCodeTable)
+		TempCRCData = mduGlobalModule.GetCRCSum(mLinkSecurityCodeTable, 0, ByteArrayLength(mLinkSecurityCodeTable) - 2)
+		mLinkSecurityCodeTable(mLinkSecurityCodeTable.GetUpperBound(0) - 1) = TempCRCData.mCRCSum16Hi
+		mLinkSecurityCodeTable(mLinkSecurityCodeTable.GetUpperBound(0)) = TempCRCData.mCRCSum16Low
+		MyRandom.NextBytes(mbytForceNullBytes)
+		mbytRandomInex = MyRandom.Next(0, 256)
+	End Sub
+End Class
