@@ -549,7 +549,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 timAutoRunning.Enabled = False
                 ' The timer is disabled before the state machine runs, so a long step cannot queue
                 ' another tick. Ticks stay off until Enabled or AutoRunning is set again.
-                StateMachine_WorkPage(envWorkingEvent.enuTimerTicking, Nothing)
+                StateMachine_WorkPage(envWorkingEvent.enuAutoRunningTimer, Nothing)
             End If
     End Sub
     ''' ****************************************************************
@@ -565,7 +565,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     Private Sub tmrOneSecTimer_Tick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles tmrOneSecTimer.Tick
         ' The one-second tick feeds the state machine regardless of AutoRunning, because it has
         ' its own timer.
-        StateMachine_WorkPage(envWorkingEvent.enuOneSecTimer, Nothing)
+        StateMachine_WorkPage(envWorkingEvent.enuOneSecondTimer, Nothing)
     End Sub
     ''' ****************************************************************
     ' '' <Method>     cmdDownLoadStart_Click    </Method>
@@ -580,7 +580,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Private Sub cmdDownLoadStart_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdDownLoadStart.Click
         ' Every button routes an event into StateMachine_WorkPage instead of acting directly.
         ' Whether the action is allowed is decided by the current state.
-        StateMachine_WorkPage(envWorkingEvent.enuCommandDownloadData, Nothing)
+        StateMachine_WorkPage(envWorkingEvent.enuStartDownLoadRequest, Nothing)
         End Sub
     ''' ****************************************************************
     ' '' <Method>     cmdExit_Click    </Method>
@@ -606,7 +606,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     ' '' <Exception>   Nothing     </Exception>
     ''' ****************************************************************
         Private Sub cmdHelloDevice_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdHelloDevice.Click
-        StateMachine_WorkPage(envWorkingEvent.enuCommandGetUnitInformation, Nothing)
+        StateMachine_WorkPage(envWorkingEvent.enuHelloToDeviceRequest, Nothing)
         End Sub
     ''' ****************************************************************
     ' '' <Method>     cmdBrowser_Click    </Method>
@@ -619,7 +619,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     ' '' <Exception>   Nothing    </Exception>
     ''' ****************************************************************
         Private Sub cmdBrowser_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdBrowser.Click
-        StateMachine_WorkPage(envWorkingEvent.enuCommandBrowserFile, Nothing)
+        StateMachine_WorkPage(envWorkingEvent.enuBrowserMapFileRequest, Nothing)
         End Sub
     ''' ****************************************************************
     ' '' <Method>     cmdAutoCommPortScan_Click    </Method>
@@ -632,7 +632,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     ' '' <Exception>      Nothing      </Exception>
     ''' ****************************************************************
         Private Sub cmdAutoCommPortScan_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdAutoCommPortScan.Click
-        StateMachine_WorkPage(envWorkingEvent.enuCommandQuicklyCommPort, Nothing)
+        StateMachine_WorkPage(envWorkingEvent.enuAutoScanRequest, Nothing)
         End Sub
 
     ''' ****************************************************************

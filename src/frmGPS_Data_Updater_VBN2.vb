@@ -68,7 +68,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     Const mcColorDownload_Unknow As Integer = 12632256
     Const mcColorDownload_Working As Integer = 65535
     Const mcColorDownload_OK As Integer = 65280
-    Const mcColorDownload_Abnormal As Integer = 255
 
 #End Region
 

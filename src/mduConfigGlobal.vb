@@ -89,7 +89,7 @@ Module mduConfigGlobal
 
         mDateArray(2) = Year(vDate) - 2000
         mDateArray(1) = Month(vDate)
-        mDateArray(0) = Day(vDate)
+        mDateArray(0) = DateAndTime.Day(vDate)
         Return mDateArray
     End Function
 
@@ -106,7 +106,7 @@ Module mduConfigGlobal
 
         mDateArray(0) = Year(vDate) - 2000
         mDateArray(1) = Month(vDate)
-        mDateArray(2) = Day(vDate)
+        mDateArray(2) = DateAndTime.Day(vDate)
         mDateArray(3) = Hour(vDate)
         Return mDateArray
     End Function
