@@ -291,6 +291,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
             ' Any exception from restoring the saved port is ignored, so startup carries on with
             ' the current port.
             m_ComPort.ComPortName = m_PropertySet.GetValue(mc_UpDate_COMPortName, m_ComPort.ComPortName)
+            ' The states use the port chosen in the list, so the saved port is chosen there too.
+            ComboComPort.Text = m_PropertySet.GetValue(mc_UpDate_COMPortName, ComboComPort.Text)
         Catch ex As Exception
 
         End Try
