@@ -617,6 +617,11 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     If AutoRunning Then '自動作業中
                     End If
                 Case envWorkingEvent.enuAutoScanRequest
+                    If chkComLock.CheckState = CheckState.Checked Then
+                        ' Must be read before the list is refilled, since Items.Clear drops the
+                        ' selection, or the locked port would be lost.
+                        stm_AutoLockCOMPort = ComboComPort.SelectedIndex
+                    End If
                     '檢查COM Port 的配置狀態
                     m_COMPortChange_Lock = True
                     ComboComPort.Items.Clear()
@@ -633,11 +638,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     stm_AutoScanRetryCounter = 0
                     stm_AutoScanCommPortNo = 0
 
-                    If chkComLock.CheckState = CheckState.Checked Then
-                        ' Must be read before the next line changes the selection to index 0, or
-                        ' the locked port would be lost.
-                        stm_AutoLockCOMPort = ComboComPort.SelectedIndex
-                    End If
                     ChangeCommPortNoToPresent(stm_AutoScanCommPortNo)
 
                     ' A scan returns to Ready when it succeeds.
