@@ -6,7 +6,7 @@ Friend Class clsUnitID
 	Private mUnitID As String
 	Private mUnitLicenseDate As Date
 	Private mHSKUnit As clsHSKUnit
-	Public Function InitSetup_New(ByRef vUnitByte() As Byte, ByRef vHSKSize As Integer, ByRef vLicenseSize As Integer) As String
+	Public Function InitSetup_New(ByVal vUnitByte() As Byte, ByRef vHSKSize As Integer, ByRef vLicenseSize As Integer) As String
 		Dim i As Integer
 		Dim ByteData As Byte
 		Dim msg(), vtMyString As Object
@@ -77,7 +77,7 @@ FunErrorHandle:
 		InitSetup_New = Err.Description
 	End Function
 	
-	Public Function InitSetup_Old(ByRef vUnitByte() As Byte, ByRef vHSKSize As Integer, ByRef vLicenseSize As Integer) As String
+	Public Function InitSetup_Old(ByVal vUnitByte() As Byte, ByRef vHSKSize As Integer, ByRef vLicenseSize As Integer) As String
 		Dim i As Integer
 		Dim ByteData As Byte
 		Dim msg(), vtMyString As Object
