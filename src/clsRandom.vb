@@ -77,7 +77,7 @@ Friend Class clsRandom
                 temp = puchMsg(0)
                 For i = 1 To puchMsg.GetUpperBound(0)
                     RetBytes(i) = puchMsg(i) Xor temp
-                    temp = SwapByteNibble(temp) + 1
+                    temp = (SwapByteNibble(temp) + 1) And &HFF
                 Next i
                 RetBytes(0) = puchMsg(0)
             Else
