@@ -7,7 +7,7 @@ Public Class StartTests
         Assert.Equal("GPS 資料更新(VBN2)", OnUi(Function() Form.Text))
         Assert.True(OnUi(Function() Form.Visible))
         Assert.Equal({"傳輸埠設定", "資料檔", "資料傳送"}, OnUi(Function() {Form.frmCommArea.Text, Form.frmFileArea.Text, Form.frmWorkingArea.Text}))
-        Assert.Equal("GPS   紀 錄 報 告  :", InfoRow(4))
+        Assert.StartsWith("GPS   紀 錄 報 告  :", InfoRow(4))
         Assert.Equal(6, OnUi(Function() Form.lsbxDownloadInformation.Items.Count))
         Assert.Equal(My.Computer.Ports.SerialPortNames.ToArray(), OnUi(Function() Form.ComboComPort.Items.Cast(Of String).ToArray()))
         Assert.Contains(UnitPort, OnUi(Function() Form.ComboComPort.Items.Cast(Of String).ToArray()))

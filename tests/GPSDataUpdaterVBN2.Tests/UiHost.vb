@@ -73,7 +73,7 @@ Friend Module UiHost
 
     Public Sub WaitUntil(ByVal vCondition As Func(Of Boolean), ByVal vWhat As String)
         ' A bound that only ends a hung run; the program's own timers set the pace.
-        For i = 1 To 4000
+        For i = 1 To 2400
             If vCondition() Then Return
             Threading.Thread.Sleep(50)
         Next
@@ -84,6 +84,10 @@ Friend Module UiHost
     Public Sub ClickAndWait(ByVal vButton As Func(Of frmGPS_Data_Updater_VBN2, Button))
         Shown.Clear()
         OnUi(Sub() vButton(Form).PerformClick())
+        WaitForReady()
+    End Sub
+
+    Public Sub WaitForReady()
         WaitUntil(Function() OnUi(Function() Form.stm_MyStateMachine = mduGlobalModule.enuStateMachine.enuMachineState_Ready AndAlso
                                              Not Application.OpenForms.Cast(Of Form).Any(Function(f) f.Modal)), "state Ready")
     End Sub
