@@ -54,11 +54,16 @@ Public Class LinkTests
     End Sub
 
     <Fact>
-    Public Sub BrowseOffersDataFilesAndCancelKeepsTheName()
+    Public Sub BrowseEntersTheChosenFileAndCancelKeepsTheName()
         OnUi(Sub() Form.txtFileName.Text = "/tmp/kept.apd")
         Answers.Enqueue(DialogResult.Cancel)
         ClickAndWait(Function(f) f.cmdBrowser)
         Assert.Equal("GPS 資料檔 (*.apd)|*.apd|All Files (*.*)|*.*", OnUi(Function() Form.OpenFileDialog1.Filter))
         Assert.Equal("/tmp/kept.apd", OnUi(Function() Form.txtFileName.Text))
+        Dim vChosen = Path.Combine(WorkDir, "chosen.apd")
+        File.WriteAllText(vChosen, "")
+        FileToChoose = vChosen
+        ClickAndWait(Function(f) f.cmdBrowser)
+        Assert.Equal(vChosen, OnUi(Function() Form.txtFileName.Text))
     End Sub
 End Class

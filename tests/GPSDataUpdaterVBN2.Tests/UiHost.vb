@@ -53,9 +53,21 @@ Friend Module UiHost
         vStarted.WaitOne()
     End Sub
 
+    ''' <summary>The path to enter in the next open-file dialog; it is cancelled when Nothing.</summary>
+    Public FileToChoose As String
+
+    Private Function AllControls(ByVal vParent As Control) As IEnumerable(Of Control)
+        Return vParent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
         For Each vBox As Form In Application.OpenForms.Cast(Of Form).ToArray()
-            If vBox.Modal AndAlso vBox IsNot mForm Then
+            Dim vOpen = AllControls(vBox).OfType(Of Button).FirstOrDefault(Function(b) b.Text = "Open")
+            If vBox.Modal AndAlso vOpen IsNot Nothing AndAlso FileToChoose IsNot Nothing Then
+                AllControls(vBox).OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = FileToChoose
+                FileToChoose = Nothing
+                vOpen.PerformClick()
+            ElseIf vBox.Modal AndAlso vBox IsNot mForm Then
                 Dim vText = vBox.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                 Shown.Add(If(vText Is Nothing, vBox.Text, CStr(vText.GetValue(vBox))))
                 vBox.DialogResult = If(Answers.Count > 0, Answers.Dequeue(), DialogResult.OK)
