@@ -8,37 +8,24 @@
 '  - The NMEA check: Xor of every character between "$" and "*".
 Module Checks
 
-    Public ReadOnly Crc16Table As Integer() = BuildCrc16Table()
-    Public ReadOnly Crc8Table As Byte() = BuildCrc8Table()
+    Public ReadOnly Crc16Table As Integer() = ReflectedTable(&HA001)
+    Public ReadOnly Crc8Table As Integer() = ReflectedTable(&H8C)
 
-    Private Function BuildCrc16Table() As Integer()
+    ''' <summary>
+    ''' The table of a reflected CRC: entry i is i shifted out eight times through the polynomial.
+    ''' </summary>
+    Private Function ReflectedTable(ByVal poly As Integer) As Integer()
         Dim table(255) As Integer
         For i As Integer = 0 To 255
             Dim c As Integer = i
             For bit As Integer = 1 To 8
                 If (c And 1) <> 0 Then
-                    c = (c >> 1) Xor &HA001
+                    c = (c >> 1) Xor poly
                 Else
                     c = c >> 1
                 End If
             Next
             table(i) = c
-        Next
-        Return table
-    End Function
-
-    Private Function BuildCrc8Table() As Byte()
-        Dim table(255) As Byte
-        For i As Integer = 0 To 255
-            Dim c As Integer = i
-            For bit As Integer = 1 To 8
-                If (c And 1) <> 0 Then
-                    c = (c >> 1) Xor &H8C
-                Else
-                    c = c >> 1
-                End If
-            Next
-            table(i) = CByte(c)
         Next
         Return table
     End Function
@@ -54,7 +41,7 @@ Module Checks
     ''' Key byte used for the header of a new-format file: CRC-8 table entry i.
     ''' </summary>
     Public Function HeaderKeyNew(ByVal i As Integer) As Byte
-        Return Crc8Table(i And &HFF)
+        Return CByte(Crc8Table(i And &HFF))
     End Function
 
     Public Function Crc16(ByVal data As Byte(), Optional ByVal start As Integer = 0, Optional ByVal count As Integer = -1) As Integer
@@ -77,7 +64,7 @@ Module Checks
     Public Function Crc8(ByVal data As Byte()) As Byte
         Dim crc As Byte = 0
         For Each b As Byte In data
-            crc = Crc8Table(crc Xor b)
+            crc = CByte(Crc8Table(crc Xor b))
         Next
         Return crc
     End Function

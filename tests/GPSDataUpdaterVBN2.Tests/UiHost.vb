@@ -8,7 +8,6 @@ Friend Module UiHost
     Public Const SilentPort As String = "/dev/ttyUSB81"
 
     Private mForm As frmGPS_Data_Updater_VBN2
-    Private mLines As New List(Of Process)
     Public ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "gps-tests-" & Process.GetCurrentProcess().Id)
     ''' <summary>Texts of the message boxes shown, oldest first.</summary>
     Public ReadOnly Shown As New List(Of String)
@@ -33,10 +32,10 @@ Friend Module UiHost
     Private Sub Start()
         Directory.CreateDirectory(WorkDir)
         For Each vPort In {UnitPort, SilentPort}
-            mLines.Add(Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & vPort & " pty,raw,echo=0,link=" & UnitTty(vPort)) With {.UseShellExecute = False}))
+            ' tests/run.sh ends these lines after the run.
+            Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & vPort & " pty,raw,echo=0,link=" & UnitTty(vPort)) With {.UseShellExecute = False})
             WaitUntil(Function() File.Exists(vPort) AndAlso File.Exists(UnitTty(vPort)), "socat line " & vPort)
         Next
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() mLines.ForEach(Sub(p) If Not p.HasExited Then p.Kill())
         Dim vStarted As New Threading.ManualResetEvent(False)
         Dim vThread As New Threading.Thread(
             Sub()
