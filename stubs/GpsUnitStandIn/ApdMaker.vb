@@ -125,29 +125,25 @@ Module ApdMaker
 
         ' Header.
         Dim header As New List(Of Byte)
+        ' The new header starts with a pointer to its fields and carries the three strings; its
+        ' counts and sizes are 4 bytes wide where the old header's are 3.
+        Dim width As Integer = If(newFormat, 4, 3)
         If newFormat Then
             header.Add(1)                                   ' start pointer: fields begin at byte 1
             AddLE(header, StructureSizeNew, 2)
             header.AddRange(Ascii(programVersions))
             header.AddRange(Ascii(dataVersion))
             header.AddRange(Ascii(toolVersions))
-            AddLE(header, idBlocks, 4)
-            header.Add(CByte(recordSize))
-            AddLE(header, units.Count, 4)
-            header.AddRange(permutation)
-            AddLE(header, areaSize, 4)
-            AddLE(header, eeprom.Length, 2)
-            AddLE(header, flash.Length, 4)
         Else
             AddLE(header, StructureSizeOld, 2)
-            AddLE(header, idBlocks, 3)
-            header.Add(CByte(recordSize))
-            AddLE(header, units.Count, 3)
-            header.AddRange(permutation)
-            AddLE(header, areaSize, 3)
-            AddLE(header, eeprom.Length, 2)
-            AddLE(header, flash.Length, 3)
         End If
+        AddLE(header, idBlocks, width)
+        header.Add(CByte(recordSize))
+        AddLE(header, units.Count, width)
+        header.AddRange(permutation)
+        AddLE(header, areaSize, width)
+        AddLE(header, eeprom.Length, 2)
+        AddLE(header, flash.Length, width)
         Dim headerBlocks As Integer = (header.Count + 2 + 255) \ 256
         Dim plainHeader As Byte() = Pad(header.ToArray(), headerBlocks * 256)
         Dim headerCrc As Byte() = Crc16Bytes(plainHeader, 0, plainHeader.Length - 2)
