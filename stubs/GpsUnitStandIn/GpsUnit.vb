@@ -60,7 +60,6 @@ Module GpsUnit
     Private ReadOnly mLock As New Object
     Private ReadOnly mPending As New List(Of Byte)
     Private mClosed As Boolean = False
-    Private mStopping As Boolean = False
 
     Public Function Run(ByVal options As Dictionary(Of String, List(Of String))) As Integer
         Dim configFile As String = GetOption(options, "config")
@@ -94,12 +93,10 @@ Module GpsUnit
         mPortOut = New FileStream(portPath, FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 4096)
         Dim reader As New Threading.Thread(AddressOf ReadPort) With {.IsBackground = True}
         reader.Start()
-        Dim watcher As Threading.Thread = WatchSignals()
 
         SaveAll()
         Log(String.Format("unit {0} ({1} flavour) on {2}, GPS mode", mId, If(mNewFlavour, "new", "old"), portPath))
         Serve()
-        watcher.Join(500)
         Log("stopped")
         Return 0
     End Function
@@ -121,36 +118,6 @@ Module GpsUnit
         Next
         Return merged
     End Function
-
-    ''' <summary>
-    ''' SIGTERM and SIGINT end the serve loop. The watcher looks up every 200 ms, so it also ends
-    ''' soon after the loop does. Mono.Posix is needed only once it runs: a runtime without it keeps
-    ''' the default signal handling.
-    ''' </summary>
-    Private Function WatchSignals() As Threading.Thread
-        Dim watcher As New Threading.Thread(AddressOf WaitForSignal) With {.IsBackground = True}
-        watcher.Start()
-        Return watcher
-    End Function
-
-    Private Sub WaitForSignal()
-        Try
-            Do
-                If SignalWait.WaitForStop(200) Then Exit Do
-                SyncLock mLock
-                    If mStopping OrElse mClosed Then Return
-                End SyncLock
-            Loop
-            SyncLock mLock
-                mStopping = True
-                Threading.Monitor.PulseAll(mLock)
-            End SyncLock
-        Catch ex As Threading.ThreadAbortException
-            ' The process is ending.
-        Catch ex As Exception
-            Log("no signal handling: " & ex.Message)
-        End Try
-    End Sub
 
     Private Sub ReadPort()
         Dim buffer(4095) As Byte
@@ -183,10 +150,9 @@ Module GpsUnit
         Do
             Dim fresh As Byte()
             SyncLock mLock
-                If mPending.Count = 0 AndAlso Not mClosed AndAlso Not mStopping Then
+                If mPending.Count = 0 AndAlso Not mClosed Then
                     Threading.Monitor.Wait(mLock, IdleMs)
                 End If
-                If mStopping Then Exit Do
                 If mPending.Count = 0 AndAlso mClosed Then
                     Log("port closed")
                     Exit Do
