@@ -98,11 +98,11 @@ Module mduWorkingPage
                 For i = 1 To (vByteArray.GetUpperBound(0))
                     If (vByteArray(i) = Asc("*")) Then
                         i += 1
-                        ' Subtracting the two hex digits from the running XOR leaves zero only
-                        ' when they equal it.
-                        lXOrSum = CByte(lXOrSum - CByte(CByte("&H" & Chr(vByteArray(i))) * &H10))
+                        ' Subtracting the two hex digits from the running XOR, wrapped to 8 bits,
+                        ' leaves zero only when they equal it.
+                        lXOrSum = CByte((CInt(lXOrSum) - CByte(CByte("&H" & Chr(vByteArray(i))) * &H10)) And &HFF)
                         i += 1
-                        lXOrSum = CByte(lXOrSum - CByte("&H" & Chr(vByteArray(i))))
+                        lXOrSum = CByte((CInt(lXOrSum) - CByte("&H" & Chr(vByteArray(i)))) And &HFF)
                         If (lXOrSum = 0) Then
                             lReturnCode = Split(lStringValue, ",")
                         End If

@@ -66,4 +66,11 @@ Public Class LinkTests
         ClickAndWait(Function(f) f.cmdBrowser)
         Assert.Equal(vChosen, OnUi(Function() Form.txtFileName.Text))
     End Sub
+
+    <Fact>
+    Public Sub NmeaReplyDecodesOnlyWithItsOwnChecksum()
+        Assert.Equal({"ASACK", "GPS0001234", "00"}, UnPackageGPSNMEAString(Text.Encoding.ASCII.GetBytes("$ASACK,GPS0001234,00*2B")))
+        Assert.Null(UnPackageGPSNMEAString(Text.Encoding.ASCII.GetBytes("$ASACK,GPS0001234,00*2C")))
+        Assert.Null(UnPackageGPSNMEAString(Text.Encoding.ASCII.GetBytes("$ASACK,GPS0001234,00*2A")))
+    End Sub
 End Class
