@@ -31,6 +31,14 @@ Friend Class clsRandom
         mbytRandomInex = Me.Next(0, 256)
     End Sub
 
+    ' The tables are drawn from the system's cryptographic generator, not from the seeded one,
+    ' so a session's security table cannot be foretold.
+    Public Overrides Sub NextBytes(ByVal buffer() As Byte)
+        Using vRNG As New System.Security.Cryptography.RNGCryptoServiceProvider
+            vRNG.GetBytes(buffer)
+        End Using
+    End Sub
+
     Public ReadOnly Property SecurityTable() As Byte()
         Get
             SecurityTable = mLinkSecurityCodeTable

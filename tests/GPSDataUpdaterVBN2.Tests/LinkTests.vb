@@ -68,6 +68,11 @@ Public Class LinkTests
     End Sub
 
     <Fact>
+    Public Sub EachLinkSessionDrawsItsOwnSecurityTable()
+        Assert.NotEqual(New clsRandom().SecurityTable, New clsRandom().SecurityTable)
+    End Sub
+
+    <Fact>
     Public Sub NmeaReplyDecodesOnlyWithItsOwnChecksum()
         Assert.Equal({"ASACK", "GPS0001234", "00"}, UnPackageGPSNMEAString(Text.Encoding.ASCII.GetBytes("$ASACK,GPS0001234,00*2B")))
         Assert.Null(UnPackageGPSNMEAString(Text.Encoding.ASCII.GetBytes("$ASACK,GPS0001234,00*2C")))
