@@ -140,8 +140,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
             If ex.Message = "File Error" Then
                 ' Errors are told apart by exact message text, so the strings thrown above must
-                ' stay identical to these. Any other exception, such as running out of bytes
-                ' before a zero byte, leaves ErrorMessage as it was and returns False.
+                ' stay identical to these. Any other exception is a file that could not be opened
+                ' when no reader was made, else a content error, such as running out of bytes
+                ' before a zero byte.
                 mDownloadData_Global.ErrorMessage = "   異常狀況 : 資料檔內容異常!!" & vbNewLine &
                                                     "   依下列說明處置" & vbNewLine &
                                                     "    a. 請輸入正確版本檔案." & vbNewLine &
@@ -155,7 +156,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                                     "    b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbNewLine &
                                                     "    c. 向經銷商索取正確之資料檔." & vbNewLine &
                                                     "    d. 上本公司網站下載正確之資料檔."
-            ElseIf ex.Message = "File Nofound" Then
+            ElseIf ex.Message = "File Nofound" OrElse IsNothing(vBinReader) Then
                 '檔案無法開啟
                 mDownloadData_Global.ErrorMessage = "   異常狀況 : 無法開啟檔案!!" & vbNewLine &
                                                     "   依下列說明處置" & vbNewLine &
@@ -168,7 +169,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                                     "    b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbNewLine &
                                                     "    c. 向經銷商索取正確之資料檔." & vbNewLine &
                                                     "    d. 上本公司網站下載正確之資料檔."
-            ElseIf ex.Message = "AbnormalFileData" Then
+            ElseIf ex.Message = "AbnormalFileData" OrElse Not IsNothing(vBinReader) Then
                 mDownloadData_Global.ErrorMessage = "   異常狀況 : 資料檔內容異常!!" & vbNewLine &
                                                     "   依下列說明處置" & vbNewLine &
                                                     "    a. 請輸入正確版本檔案." & vbNewLine &

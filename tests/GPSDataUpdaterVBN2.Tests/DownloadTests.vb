@@ -62,12 +62,16 @@ Public Class DownloadTests
         Dim vBytes = File.ReadAllBytes(vGood)
         vBytes(vBytes.Length - 100) = CByte(vBytes(vBytes.Length - 100) Xor 1)
         File.WriteAllBytes(vChanged, vBytes)
+        Dim vShort = Path.Combine(WorkDir, "short.apd")
+        File.WriteAllBytes(vShort, vBytes.Take(20).ToArray())
         Using New UnitProcess("--flavour new " & Unit)
             Download(Path.Combine(WorkDir, "missing.apd"))
             Assert.Contains("無法開啟檔案", Message())
             Download(DataFile("new", "TXXX01.0000", "GPSMAP.0002", "PG01.0100", "--unit " & UnitProcess.ID & ",2030/06/30," & UnitProcess.Hsk))
             Assert.Contains("本連線程式版本與資料檔不符", Message())
             Download(vChanged)
+            Assert.Contains("資料檔內容異常", Message())
+            Download(vShort)
             Assert.Contains("資料檔內容異常", Message())
         End Using
     End Sub
