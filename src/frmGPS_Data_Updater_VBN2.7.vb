@@ -38,8 +38,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         End If
         Dim wrtLinkPattern As clsLinkUnit.SubGroupPattern = CType(vSubPattern, clsLinkUnit.SubGroupPattern)
         mCurrLinkUnit = PrepareLinkUnit(vNormalStatusMachineParm, wrtLinkPattern, vData, vAddress, vSize)       ' 準備一個封包內容
-        mCurrLinkUnit.RetryCounter = wrtReTryCounter                                            ' 加入retry 計數器
         If IsNothing(mCurrLinkUnit) = False Then
+            mCurrLinkUnit.RetryCounter = wrtReTryCounter                                        ' 加入retry 計數器
             wrtByte = mclsRandom.CurrentRandomByteData(mclsRandom.RandomInex)           ' 取出密碼
             If vCODECFlag = False Then
                 ' With vCODECFlag False the key byte's nibbles are swapped and XORed with the
