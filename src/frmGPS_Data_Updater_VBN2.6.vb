@@ -381,9 +381,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     'try again
 
                     mCurrLinkUnit.RetryCounter += 1
-                    ' RetryCounter is incremented before the test, so with MaxLinkRetryTimes = 3
-                    ' the first three failures resend and the fourth aborts. Bad replies and
-                    ' timeouts add to the same counter.
+                    ' A block's RetryCounter starts at -1 and is incremented before the test, so
+                    ' with MaxLinkRetryTimes = 3 the first four failures resend and the fifth
+                    ' aborts. Bad replies and timeouts add to the same counter.
                     If mCurrLinkUnit.RetryCounter <= mCurrLinkUnit.MaxLinkRetryTimes Then
                         If vFlashDataType Then
                             ' Retries call PrepareNewFlashBlock and PrepareNewEEPBlock with both

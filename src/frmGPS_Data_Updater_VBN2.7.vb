@@ -25,14 +25,15 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Dim wrtStatus As Boolean = False
         Dim wrtData() As Byte
         Dim wrtReTryCounter As Integer = -1
-        ' When the previous packet still holds recheck data, its retry counter carries over only
-        ' if vRetryFlag is set, otherwise it becomes -1. The previous link unit is then released.
+        ' The previous packet's retry counter carries over only if vRetryFlag is set, otherwise
+        ' it becomes -1, so a resent block counts towards the retry limit. When the previous packet
+        ' still holds recheck data, its link unit is then released.
         If IsNothing(mCurrLinkUnit) = False Then        ' 報存重試資料
+            wrtReTryCounter = IIf(vRetryFlag = True, mCurrLinkUnit.RetryCounter, -1)
             If IsNothing(mCurrLinkUnit.RecheckData) = False Then
                 Dim vReCheckData() As Byte
                 ReDim vReCheckData(mCurrLinkUnit.RecheckData.GetUpperBound(0))
                 mCurrLinkUnit.RecheckData.CopyTo(vReCheckData, 0)
-                wrtReTryCounter = IIf(vRetryFlag = True, mCurrLinkUnit.RetryCounter, -1)
                 mCurrLinkUnit = Nothing
             End If
         End If

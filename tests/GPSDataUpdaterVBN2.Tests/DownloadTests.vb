@@ -3,11 +3,11 @@ Public Class DownloadTests
     Private Shared ReadOnly Eeprom As Byte() = Enumerable.Range(0, 150).Select(Function(i) CByte((i * 7 + 3) Mod 256)).ToArray()
     Private Shared ReadOnly Flash As Byte() = Enumerable.Range(0, 600).Select(Function(i) CByte((i * 13 + 1) Mod 256)).ToArray()
 
-    Private Shared Function DataFile(ByVal vFormat As String, ByVal vTools As String, ByVal vMapVersion As String, ByVal vPrograms As String, ByVal vUnits As String) As String
+    Private Shared Function DataFile(ByVal vFormat As String, ByVal vTools As String, ByVal vMapVersion As String, ByVal vPrograms As String, ByVal vUnits As String, Optional ByVal vEepromData As Byte() = Nothing) As String
         Directory.CreateDirectory(WorkDir)
         Dim vEeprom = Path.Combine(WorkDir, "eeprom.bin")
         Dim vFlash = Path.Combine(WorkDir, "flash.bin")
-        File.WriteAllBytes(vEeprom, Eeprom)
+        File.WriteAllBytes(vEeprom, If(vEepromData, Eeprom))
         File.WriteAllBytes(vFlash, Flash)
         Return UnitProcess.MakeDataFile(String.Format("--format {0} --data-version {1} --tool-versions {2} --program-versions {3} {4} --eeprom ""{5}"" --flash ""{6}""",
                                                       vFormat, vMapVersion, vTools, vPrograms, vUnits, vEeprom, vFlash))
@@ -95,6 +95,11 @@ Public Class DownloadTests
             Answers.Enqueue(DialogResult.Cancel)
             Download(DataFile("new", "TCJB01.0000", "GPSMAP.0001", "PG01.0100", "--unit " & UnitProcess.ID & ",2030/06/30," & UnitProcess.Hsk))
             Assert.Contains("經使用者取消資料更新", Message())
+        End Using
+        ' The unit refuses every block past the end of its EEPROM, so the resends run out.
+        Using New UnitProcess("--flavour old " & Unit)
+            Download(DataFile("old", "TYAT01.0000", "GPSMAP.0002", "PG01.0100", "--unit " & UnitProcess.ID & ",2030/06/30", New Byte(&HFFFE) {}))
+            Assert.Contains("無法完成GPS資料設定(12)", Message())
         End Using
     End Sub
 End Class
