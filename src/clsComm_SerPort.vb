@@ -444,8 +444,9 @@ Friend Class clsComm_SerPort
             End Try
 
         Finally
-            ' Clearing this makes any later timer tick a no-op.
-            m_Flag_Rx_Wait = False
+            ' Clearing this makes any later timer tick a no-op. It is left alone when the event
+            ' above has already started the next send's wait, or that wait could never time out.
+            If m_AuxThreadTx Is Threading.Thread.CurrentThread Then m_Flag_Rx_Wait = False
         End Try
 
     End Sub
