@@ -43,10 +43,10 @@ Public Class clsSelfPropertys
                     vstm.BaseStream.Seek(0, System.IO.SeekOrigin.Begin)
                     While vstm.Peek > -1
                         vstr = vstm.ReadLine
-                        ' Only the first two fields are used. A value containing a comma loses its
-                        ' tail on reload, and lines without a comma are skipped. For a repeated
-                        ' key the last line wins.
-                        vArr = vstr.Split(","c)
+                        ' The key ends at the first comma and the value is the rest of the line,
+                        ' so a value may hold commas. Lines without a comma are skipped. For a
+                        ' repeated key the last line wins.
+                        vArr = vstr.Split(New Char() {","c}, 2)
                         If vArr.GetUpperBound(0) >= 1 Then
                             SetValue(vArr(0), vArr(1))
                         End If

@@ -26,10 +26,10 @@ Public Class StartTests
         Dim vDir = Path.Combine(WorkDir, "exit")
         Directory.CreateDirectory(vDir)
         Assert.NotNull(Form) ' the serial lines are up
-        Assert.Equal(0, RunChild("exit", vDir, "/tmp/saved.apd"))
-        Assert.Contains("GPS Update file Name,/tmp/saved.apd", File.ReadAllLines(Path.Combine(vDir, "GPS 資料更新(VBN2).ptv")))
+        Assert.Equal(0, RunChild("exit", vDir, "/tmp/saved,v2.apd"))
+        Assert.Contains("GPS Update file Name,/tmp/saved,v2.apd", File.ReadAllLines(Path.Combine(vDir, "GPS 資料更新(VBN2).ptv")))
         Assert.Equal(0, RunChild("show", vDir, Nothing))
-        Assert.Equal("/tmp/saved.apd|" & UnitPort, File.ReadAllText(Path.Combine(vDir, "shown.txt")))
+        Assert.Equal("/tmp/saved,v2.apd|" & UnitPort, File.ReadAllText(Path.Combine(vDir, "shown.txt")))
     End Sub
 
     Private Function RunChild(ByVal vVerb As String, ByVal vDir As String, ByVal vFile As String) As Integer
