@@ -9,33 +9,27 @@ Friend Class clsUnitConfig2
 	'
 	Public Property MyByteArray() As Byte()
 		Get
-GetFunction: 
 			MyByteArray = GetMyByteArray()
 		End Get
 		Set(ByVal Value As Byte())
-SetProcedure: 
 			SetMyByteArray(Value)
 		End Set
 	End Property
 	
 	Public Property UnitID() As String
 		Get
-GetFunction: 
 			UnitID = mUnitID
 		End Get
 		Set(ByVal Value As String)
-SetProcedure: 
 			mUnitID = Value
 		End Set
 	End Property
 	
 	Public Property AutoPlayAlarmNo() As Boolean
 		Get
-GetFunction: 
 			AutoPlayAlarmNo = GetBitField(mUnitSystemOption, 1)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitSystemOption = SetBitField(mUnitSystemOption, Value, 1)
 		End Set
 	End Property
@@ -43,11 +37,9 @@ SetProcedure:
 	'=================================================
 	Public Property UnitSystemOption() As Byte
 		Get
-GetFunction: 
 			UnitSystemOption = mUnitSystemOption
 		End Get
 		Set(ByVal Value As Byte)
-SetProcedure: 
 			mUnitSystemOption = Value
 		End Set
 	End Property

@@ -9,88 +9,72 @@ Friend Class clsUnitConfig3
 	'
 	Public Property UserOptionMode_AlarmSpeedCheckEnable() As Boolean
 		Get
-GetFunction: 
 			UserOptionMode_AlarmSpeedCheckEnable = GetBitField(mUnitUserOption, 1)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitUserOption = SetBitField(mUnitUserOption, Value, 1)
 		End Set
 	End Property
 	
 	Public Property UserOptionMode_AlarmNormalEnable() As Boolean
 		Get
-GetFunction: 
 			UserOptionMode_AlarmNormalEnable = GetBitField(mUnitUserOption, 2)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitUserOption = SetBitField(mUnitUserOption, Value, 2)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_AlarmSpeedTracking() As Boolean
 		Get
-GetFunction: 
 			UnitUserOptionMode_AlarmSpeedTracking = GetBitField(mUnitUserOption, 4)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitUserOption = SetBitField(mUnitUserOption, Value, 4)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_AlarmSpeedMute() As Boolean
 		Get
-GetFunction: 
 			UnitUserOptionMode_AlarmSpeedMute = GetBitField(mUnitUserOption, 8)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitUserOption = SetBitField(mUnitUserOption, Value, 8)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_WarningEnable() As Boolean
 		Get
-GetFunction: 
 			UnitUserOptionMode_WarningEnable = GetBitField(mUnitUserOption, 16)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitUserOption = SetBitField(mUnitUserOption, Value, 16)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_ServiceEnable() As Boolean
 		Get
-GetFunction: 
 			UnitUserOptionMode_ServiceEnable = GetBitField(mUnitUserOption, 32)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitUserOption = SetBitField(mUnitUserOption, Value, 32)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_AutoSpeedLimitEnable() As Boolean
 		Get
-GetFunction: 
 			UnitUserOptionMode_AutoSpeedLimitEnable = GetBitField(mUnitUserOption, 64)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitUserOption = SetBitField(mUnitUserOption, Value, 64)
 		End Set
 	End Property
 	
 	Public Property UserOption_DemoPlayEnable() As Boolean
 		Get
-GetFunction: 
 			UserOption_DemoPlayEnable = GetBitField(mUnitUserOption, 128)
 		End Get
 		Set(ByVal Value As Boolean)
-SetProcedure: 
 			mUnitUserOption = SetBitField(mUnitUserOption, Value, 128)
 		End Set
 	End Property

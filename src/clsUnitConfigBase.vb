@@ -27,33 +27,27 @@ Friend Class clsUnitConfigBase
 	
 	Public Property RandomInex() As Byte
 		Get
-RandomInex_GET: 
 			RandomInex = mbytRandomInex
 		End Get
 		Set(ByVal Value As Byte)
-RandomInex_LET: 
 			mbytRandomInex = Value
 		End Set
 	End Property
 	
 	Public Property UnitProgramVersion() As String
 		Get
-UnitProgramVersion_GET: 
 			UnitProgramVersion = mszUnitProgramVersion
 		End Get
 		Set(ByVal Value As String)
-UnitProgramVersion_LET: 
 			mszUnitProgramVersion = Value
 		End Set
 	End Property
 	
 	Public Property UnitMapVersion() As String
 		Get
-UnitMapVersion_GET: 
 			UnitMapVersion = mCurrUnitMapVersion
 		End Get
 		Set(ByVal Value As String)
-UnitMapVersion_LET: 
 			mCurrUnitMapVersion = Value
 		End Set
 	End Property

@@ -147,21 +147,18 @@ FunErrorHandle:
 	'
 	Public ReadOnly Property UnitID() As String
 		Get
-UnitID_GET: 
 			UnitID = mUnitID
 		End Get
 	End Property
 
     Public ReadOnly Property UnitLicenseDate() As Date
         Get
-UnitLicenseDate_GET:
             UnitLicenseDate = mUnitLicenseDate
         End Get
     End Property
 
     Public ReadOnly Property HSKUnit() As clsHSKUnit
         Get
-HSKUnit_GET:
             HSKUnit = mHSKUnit
         End Get
     End Property
@@ -224,7 +221,6 @@ Friend Class clsUnitIDArray
 
     Default Public ReadOnly Property Item(ByVal vntIndexKey As Object) As clsUnitID
         Get
-Item_GET:
             ' retrieve an object based on
             ' an index reference
             On Error Resume Next
@@ -237,7 +233,6 @@ Item_GET:
 
     Public ReadOnly Property Count() As Integer
         Get
-Count_GET:
             ' retrieve the total number of objects
             'in the collection
             If mCol Is Nothing Then

@@ -3,7 +3,6 @@ Option Explicit On
 
 Imports System.IO
 Imports System.Text
-Imports SerialPortCommunication
 
 
 Partial Friend Class frmGPS_Data_Updater_VBN2

@@ -4,18 +4,15 @@ Option Explicit On
 Imports System.IO.Ports
 Imports Microsoft.Win32
 Imports GPS_Data_Updater_VBN2.clsRandom
-Imports GPS_Data_Updater_VBN2.clsCommonUtils
 Imports GPS_Data_Updater_VBN2.clsComm_SerPort
 Imports GPS_Data_Updater_VBN2.clsLinkUnit
 Imports GPS_Data_Updater_VBN2.clsELNERO101DnLdData
 Imports GPS_Data_Updater_VBN2.clsDnLdData_CJ_vB
 Imports GPS_Data_Updater_VBN2.clsDownLoad_Global
-Imports GPS_Data_Updater_VBN2.clsLnkELNERO101Command
 Imports GPS_Data_Updater_VBN2.clsUnitConfig1
 Imports GPS_Data_Updater_VBN2.clsUnitConfig2
 Imports GPS_Data_Updater_VBN2.clsUnitConfig3
 Imports GPS_Data_Updater_VBN2.clsSelfPropertys
-Imports GPS_Data_Updater_VBN2.clsLogHdl
 
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
