@@ -115,8 +115,8 @@ Friend Class clsComm_SerPort
         Get
             Try
                 ComPortName = Me.PortName.ToUpper
-            Catch vExcp_UnOses_TstWin As Exception
-                Throw vExcp_UnOses_TstWin
+            Catch vExcep As Exception
+                Throw vExcep
             End Try
 
         End Get
@@ -170,8 +170,8 @@ Friend Class clsComm_SerPort
                     System.Windows.Forms.Application.DoEvents()
                     System.Threading.Thread.Sleep(300)
                 End If
-            Catch vExcp_gral As Exception
-                Throw vExcp_gral
+            Catch vExcep_General As Exception
+                Throw vExcep_General
             End Try
         End Try
     End Sub
@@ -379,7 +379,7 @@ Friend Class clsComm_SerPort
     Private Sub WaitResponse(ByVal vComm_USB As Boolean)
         Dim vByteNoRead As Integer
         Dim vByteArr() As Byte
-        Dim vRetFlag As Boolean = False
+        Dim vFlag_TimeOut As Boolean = False
 
         Try
             Try
@@ -395,14 +395,14 @@ Friend Class clsComm_SerPort
                 While Me.BytesToRead = 0
 
                     If Me.m_Flag_TimeOut_Normal Then
-                        vRetFlag = True
+                        vFlag_TimeOut = True
                         Exit While
                     End If
 
                     Threading.Thread.Sleep(0)
                 End While
 
-                If Not vRetFlag Then
+                If Not vFlag_TimeOut Then
                     Do
                         vByteNoRead = Me.BytesToRead
                         If Me.mFastResponseLength >= 0 Then

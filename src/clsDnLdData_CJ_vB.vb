@@ -100,8 +100,8 @@ Friend Class clsDnLdData_CJ_vB
         '===
 
         Dim ByteArray() As Byte
-        Dim i_Int32 As Integer
-        Dim k_Int32 As Integer
+        Dim i_FileOffset As Integer
+        Dim k_CRCIndex As Integer
         Dim mFlag_FileOK As Boolean = False
         Dim mChar As Byte
         Dim mLen As Integer
@@ -110,18 +110,18 @@ Friend Class clsDnLdData_CJ_vB
         Dim mDataLength As Integer
 
         Dim ByteArrayFull() As Byte
-        Dim i_Int16 As UShort
+        Dim i_DeclaredLen As UShort
 
-        Dim DataMatrixDecode As Byte
-        Dim DataMatrixEncode As Byte
+        Dim CRCFirst As Byte
+        Dim HeaderBlocks As Byte
 
-        Dim i_EndIndex As Integer
-        Dim i_BeginIndex As Integer
+        Dim i_ByteIndex As Integer
+        Dim i_BlockIndex As Integer
 
 
         Dim mExceptionObj As Exception
 
-        i_Int32 = 0
+        i_FileOffset = 0
 
         '========================
         Try
@@ -137,7 +137,7 @@ Friend Class clsDnLdData_CJ_vB
 
             ' Declared length of the unit version string. The zero terminator is not counted
             ' in it.
-            i_Int16 = vBinReader.ReadUInt16
+            i_DeclaredLen = vBinReader.ReadUInt16
 
             mString = Nothing
             mLen = 0
@@ -154,7 +154,7 @@ Friend Class clsDnLdData_CJ_vB
             Loop
             ' The text must match its length prefix. Its length then sets the width of the
             ' unit version field in the header.
-            If Len(mString) <= 501 And Len(mString) = i_Int16 Then
+            If Len(mString) <= 501 And Len(mString) = i_DeclaredLen Then
                 m_SupportUnitVersion = mString
             Else
                 ByteArrayFull = Nothing
@@ -162,7 +162,7 @@ Friend Class clsDnLdData_CJ_vB
             End If
 
             '===CRC1
-            i_Int32 = 0
+            i_FileOffset = 0
             ReDim ByteArray(2)
             ByteArray = vBinReader.ReadBytes(ByteArray.Length)
 
@@ -174,7 +174,7 @@ Friend Class clsDnLdData_CJ_vB
 
 
             ' Seed for the rolling key used on both the header and the data areas.
-            DataMatrixDecode = ByteArray(0)
+            CRCFirst = ByteArray(0)
 
 
             '===CRC1
@@ -186,16 +186,16 @@ Friend Class clsDnLdData_CJ_vB
                 Throw New Exception("AbnormalFileData")
             End If
 
-            ' i_Int32 is still 0 here, so the key is the seed itself. The decoded byte is the
+            ' i_FileOffset is still 0 here, so the key is the seed itself. The decoded byte is the
             ' header length in 256-byte units, e.g. 3 gives 768 bytes and 255 gives 65280.
-            DataMatrixEncode = GetCRCDecoderData_Aux(CByte((DataMatrixDecode + i_Int32) Mod 256), ByteArray(0))
+            HeaderBlocks = GetCRCDecoderData_Aux(CByte((CRCFirst + i_FileOffset) Mod 256), ByteArray(0))
 
-            ReDim mByteArrayOfFileGDFH(DataMatrixEncode * 256 - 1)
+            ReDim mByteArrayOfFileGDFH(HeaderBlocks * 256 - 1)
             mByteArrayOfFileGDFH = vBinReader.ReadBytes(mByteArrayOfFileGDFH.Length)
-            i_Int32 = i_Int32 + DataMatrixEncode * 256
+            i_FileOffset = i_FileOffset + HeaderBlocks * 256
             ' The header must be decoded before anything below, because it supplies the
             ' decoder table and all the sizes.
-            If FillByteArrayToGDFHHead(mByteArrayOfFileGDFH, DataMatrixDecode) = False Then
+            If FillByteArrayToGDFHHead(mByteArrayOfFileGDFH, CRCFirst) = False Then
                 ByteArrayFull = Nothing
                 Throw New Exception("AbnormalFileData")
             End If
@@ -217,23 +217,23 @@ Friend Class clsDnLdData_CJ_vB
             ' Unscrambles each 256-byte block: the byte at position i moves to position
             ' decoder(i). The scratch array is needed so that no source byte is overwritten
             ' before it is read.
-            For i_BeginIndex = 0 To mDataLength \ 256 - 1
-                For i_EndIndex = 0 To 255
-                    ByteArray(mudtFileGDFH.m_DataMatrixDecoderArray(i_EndIndex)) = ByteArrayFull(i_BeginIndex * 256 + i_EndIndex)
+            For i_BlockIndex = 0 To mDataLength \ 256 - 1
+                For i_ByteIndex = 0 To 255
+                    ByteArray(mudtFileGDFH.m_DataMatrixDecoderArray(i_ByteIndex)) = ByteArrayFull(i_BlockIndex * 256 + i_ByteIndex)
                 Next
 
-                For i_EndIndex = 0 To 255
-                    ByteArrayFull(i_BeginIndex * 256 + i_EndIndex) = ByteArray(i_EndIndex)
+                For i_ByteIndex = 0 To 255
+                    ByteArrayFull(i_BlockIndex * 256 + i_ByteIndex) = ByteArray(i_ByteIndex)
                 Next
             Next
 
 
             ' Rolling key: it starts at the seed and goes up by one per byte, mod 256. For
             ' seed 250, byte 0 uses key 250 and byte 6 uses key 0.
-            k_Int32 = DataMatrixDecode
-            For i_EndIndex = 0 To ByteArrayFull.GetUpperBound(0)
-                ByteArrayFull(i_EndIndex) = GetCRCDecoderData(CByte(k_Int32 Mod 256), ByteArrayFull(i_EndIndex))
-                k_Int32 = k_Int32 + 1
+            k_CRCIndex = CRCFirst
+            For i_ByteIndex = 0 To ByteArrayFull.GetUpperBound(0)
+                ByteArrayFull(i_ByteIndex) = GetCRCDecoderData(CByte(k_CRCIndex Mod 256), ByteArrayFull(i_ByteIndex))
+                k_CRCIndex = k_CRCIndex + 1
 
             Next
 
@@ -248,9 +248,9 @@ Friend Class clsDnLdData_CJ_vB
             End If
 
             ReDim ByteArray(mudtFileGDFH.m_UserUnitIDSize - 1)
-            For i_BeginIndex = 0 To mudtFileGDFH.m_TotalUserUnitID - 1
+            For i_BlockIndex = 0 To mudtFileGDFH.m_TotalUserUnitID - 1
 
-                Array.Copy(ByteArrayFull, (i_BeginIndex * mudtFileGDFH.m_UserUnitIDSize), ByteArray, 0, mudtFileGDFH.m_UserUnitIDSize)
+                Array.Copy(ByteArrayFull, (i_BlockIndex * mudtFileGDFH.m_UserUnitIDSize), ByteArray, 0, mudtFileGDFH.m_UserUnitIDSize)
 
                 mUnitIDArray.Add_New(ByteArray, 8, 3, "")
 
@@ -274,7 +274,7 @@ Friend Class clsDnLdData_CJ_vB
 
 
             ByteArray = vBinReader.ReadBytes(ByteArray.Length)
-            If DecoderTotalReadData(ByteArray, DataMatrixDecode) = True Then
+            If DecoderTotalReadData(ByteArray, CRCFirst) = True Then
                 mFlag_FileOK = True
             Else
                 ByteArrayFull = Nothing
@@ -313,22 +313,22 @@ Friend Class clsDnLdData_CJ_vB
         Dim q_index As Integer
         Dim k_index As Integer
         Dim j_index As Integer
-        Dim Rev_index As Integer
-        Dim EEPROMByteSize As Integer
-        Dim i_Byte As Integer
+        Dim mBlockLength As Integer
+        Dim EEPROMStartAddress As Integer
+        Dim mDataLength As Integer
 
         Dim mExceptionObj As Exception
 
         mDataOK = False
 
         Try
-            EEPROMByteSize = 64
+            EEPROMStartAddress = 64
 
-            i_Byte = vByteData.Length
+            mDataLength = vByteData.Length
             ReDim DecodeArray(255)
             ' Only whole 256-byte blocks are unscrambled. LoadData pads the length, so no tail
             ' is left over.
-            For k_index = 0 To i_Byte \ 256 - 1
+            For k_index = 0 To mDataLength \ 256 - 1
                 For q_index = 0 To 255
                     DecodeArray(mudtFileGDFH.m_DataMatrixDecoderArray(q_index)) = _
                     vByteData(k_index * 256 + q_index)
@@ -358,18 +358,18 @@ Friend Class clsDnLdData_CJ_vB
                 ' plus 64. Example: size 150 gives blocks at 64 (64 bytes), 128 (64 bytes) and
                 ' 192 (22 bytes).
                 Do While j_index < mudtFileGDFH.m_EEPROMParameterDataSize
-                    If j_index + 64 <= mudtFileGDFH.m_EEPROMParameterDataSize Then
-                        Rev_index = 64
+                    If j_index + FlashRomConst.gc_EEPROM_DownLoadUnitSize <= mudtFileGDFH.m_EEPROMParameterDataSize Then
+                        mBlockLength = FlashRomConst.gc_EEPROM_DownLoadUnitSize
                     Else
-                        Rev_index = mudtFileGDFH.m_EEPROMParameterDataSize - j_index
+                        mBlockLength = mudtFileGDFH.m_EEPROMParameterDataSize - j_index
                     End If
 
-                    ReDim DecodeArray(Rev_index - 1)
+                    ReDim DecodeArray(mBlockLength - 1)
 
                     Array.Copy(vByteData, j_index, DecodeArray, 0, ByteArrayLength(DecodeArray))
                     mUnitBlock = mEEPParameterBlocks.Add
 
-                    mUnitBlock.Address = j_index + EEPROMByteSize
+                    mUnitBlock.Address = j_index + EEPROMStartAddress
 
                     ' The DownLoadData setter copies the array, so the buffer can be released
                     ' right after.
@@ -377,7 +377,7 @@ Friend Class clsDnLdData_CJ_vB
 
                     DecodeArray = Nothing
 
-                    j_index += Rev_index
+                    j_index += mBlockLength
 
                 Loop
                 '== FlashData
@@ -388,13 +388,13 @@ Friend Class clsDnLdData_CJ_vB
                 ' carries on from that loop. Addresses count from 0 in 256-byte blocks.
                 ' Example: size 600 gives blocks at 0, 256 and 512, the last one 88 bytes.
                 Do While q_index < mudtFileGDFH.m_FlashDataSize
-                    If q_index + 256 <= mudtFileGDFH.m_FlashDataSize Then
-                        Rev_index = 256
+                    If q_index + FlashRomConst.gc_DownLoadUnitSize_New <= mudtFileGDFH.m_FlashDataSize Then
+                        mBlockLength = FlashRomConst.gc_DownLoadUnitSize_New
                     Else
-                        Rev_index = mudtFileGDFH.m_FlashDataSize - q_index
+                        mBlockLength = mudtFileGDFH.m_FlashDataSize - q_index
                     End If
 
-                    ReDim DecodeArray(Rev_index - 1)
+                    ReDim DecodeArray(mBlockLength - 1)
 
                     Array.Copy(vByteData, j_index, DecodeArray, 0, ByteArrayLength(DecodeArray))
 
@@ -406,8 +406,8 @@ Friend Class clsDnLdData_CJ_vB
 
                     DecodeArray = Nothing
 
-                    j_index += Rev_index
-                    q_index += Rev_index
+                    j_index += mBlockLength
+                    q_index += mBlockLength
 
                 Loop
 
@@ -454,21 +454,21 @@ Friend Class clsDnLdData_CJ_vB
         Dim mByteData() As Byte
         Dim mChar As Byte
         Dim mString As String
-        Dim mByteDataOffset As Integer
+        Dim mCRCIndex As Integer
         Dim mCounter As Integer
 
-        Dim mLowerBound As Integer
+        Dim mReadPointer As Integer
 
         FillByteArrayToGDFHHead = False
 
         ReDim mByteData(ByteArrayLength(vHeadArray) - 1)
 
-        mByteDataOffset = vCRCIndex
+        mCRCIndex = vCRCIndex
         For mCounter = LBound(mByteData) To mByteData.GetUpperBound(0)
             ' The header uses the _Aux decoder, unlike the data areas. Its key rolls from
             ' vCRCIndex in the same way.
-            mByteData(mCounter) = GetCRCDecoderData_Aux(CByte(mByteDataOffset Mod 256), vHeadArray(mCounter))
-            mByteDataOffset = mByteDataOffset + 1
+            mByteData(mCounter) = GetCRCDecoderData_Aux(CByte(mCRCIndex Mod 256), vHeadArray(mCounter))
+            mCRCIndex = mCRCIndex + 1
         Next
 
         If CheckCRCSum(mByteData, 0, -1) = False Then
@@ -476,32 +476,32 @@ Friend Class clsDnLdData_CJ_vB
         End If
 
         '===Get GDFH Structure Size
-        mLowerBound = mByteData(LBound(mByteData))        '設定起始 pointer
+        mReadPointer = mByteData(LBound(mByteData))        '設定起始 pointer
 
-        mudtFileGDFH.m_GDFHStructureSize = mByteData(mLowerBound) + mByteData(mLowerBound + 1) * &H100
-        mLowerBound = mLowerBound + 2
+        mudtFileGDFH.m_GDFHStructureSize = mByteData(mReadPointer) + mByteData(mReadPointer + 1) * &H100
+        mReadPointer = mReadPointer + 2
 
         '=== Get Support Unit Version
         mString = Nothing
         ' The width comes from the string read earlier in LoadData, so that string must be set
         ' before this call. A different length shifts every later field.
         For mCounter = 0 To Len(m_SupportUnitVersion) - 1
-            mChar = mByteData(mLowerBound + mCounter)
+            mChar = mByteData(mReadPointer + mCounter)
             mString = mString & Chr(mChar)
         Next
 
         mudtFileGDFH.m_SupportUnitVersion = mString
-        mLowerBound = mLowerBound + Len(m_SupportUnitVersion)
+        mReadPointer = mReadPointer + Len(m_SupportUnitVersion)
 
         '=== Get DAta Version
         mString = Nothing
         For mCounter = 0 To Len(m_FlashDataVersionString) - 1
-            mChar = mByteData(mLowerBound + mCounter)
+            mChar = mByteData(mReadPointer + mCounter)
             mString = mString & Chr(mChar)
         Next
 
         mudtFileGDFH.m_FlashDataVersion = mString
-        mLowerBound = mLowerBound + Len(m_FlashDataVersionString)
+        mReadPointer = mReadPointer + Len(m_FlashDataVersionString)
 
         '=== 檢查此版本要求"此程式版本最小之需求(Version)必須含有此軟體版本"
         '    例:如果資料檔案中的資料要求 "版本最小之需求(Version)必須為1.000(含)以上, 而此版
@@ -509,7 +509,7 @@ Friend Class clsDnLdData_CJ_vB
         '        如果此軟體為 0.800, 則此軟體不夠新但無法用於此資料檔
         mString = Nothing
         For mCounter = 0 To Len(m_SupportToolVersion_Aux) - 1
-            mChar = mByteData(mLowerBound + mCounter)
+            mChar = mByteData(mReadPointer + mCounter)
             mString = mString & Chr(mChar)
         Next
 
@@ -521,36 +521,36 @@ Friend Class clsDnLdData_CJ_vB
             Exit Function
         End If
 
-        mLowerBound = mLowerBound + Len(m_SupportToolVersion_Aux)
+        mReadPointer = mReadPointer + Len(m_SupportToolVersion_Aux)
 
         ' All 4-byte fields are little-endian. The EEPROM parameter size is 2 bytes, so at
         ' most 65535.
-        mudtFileGDFH.m_UserIDArrayTotalBlocks = mByteData(mLowerBound) + mByteData(mLowerBound + 1) * &H100 + mByteData(mLowerBound + 2) * &H10000 + mByteData(mLowerBound + 3) * &H10000 * &H100
-        mLowerBound = mLowerBound + 4
+        mudtFileGDFH.m_UserIDArrayTotalBlocks = mByteData(mReadPointer) + mByteData(mReadPointer + 1) * &H100 + mByteData(mReadPointer + 2) * &H10000 + mByteData(mReadPointer + 3) * &H10000 * &H100
+        mReadPointer = mReadPointer + 4
 
-        mudtFileGDFH.m_UserUnitIDSize = mByteData(mLowerBound)
-        mLowerBound = mLowerBound + 1
+        mudtFileGDFH.m_UserUnitIDSize = mByteData(mReadPointer)
+        mReadPointer = mReadPointer + 1
 
-        mudtFileGDFH.m_TotalUserUnitID = mByteData(mLowerBound) + mByteData(mLowerBound + 1) * &H100 + mByteData(mLowerBound + 2) * &H10000 + mByteData(mLowerBound + 3) * &H10000 * &H100
-        mLowerBound = mLowerBound + 4
+        mudtFileGDFH.m_TotalUserUnitID = mByteData(mReadPointer) + mByteData(mReadPointer + 1) * &H100 + mByteData(mReadPointer + 2) * &H10000 + mByteData(mReadPointer + 3) * &H10000 * &H100
+        mReadPointer = mReadPointer + 4
 
         ' A 256-entry table that sets, for each byte position in a block, where that byte
         ' moves when unscrambled.
         For mCounter = 0 To 255
-            mudtFileGDFH.m_DataMatrixDecoderArray(mCounter) = mByteData(mLowerBound)
-            mLowerBound = mLowerBound + 1
+            mudtFileGDFH.m_DataMatrixDecoderArray(mCounter) = mByteData(mReadPointer)
+            mReadPointer = mReadPointer + 1
         Next
 
         '===EEP+Flash Block Size
-        mudtFileGDFH.m_EEP_FlashBlockSize = mByteData(mLowerBound) + mByteData(mLowerBound + 1) * &H100 + mByteData(mLowerBound + 2) * &H10000 + mByteData(mLowerBound + 3) * &H10000 * &H100
-        mLowerBound = mLowerBound + 4
+        mudtFileGDFH.m_EEP_FlashBlockSize = mByteData(mReadPointer) + mByteData(mReadPointer + 1) * &H100 + mByteData(mReadPointer + 2) * &H10000 + mByteData(mReadPointer + 3) * &H10000 * &H100
+        mReadPointer = mReadPointer + 4
 
         '===EEPROM Parameter Data Size
-        mudtFileGDFH.m_EEPROMParameterDataSize = mByteData(mLowerBound) + mByteData(mLowerBound + 1) * &H100
-        mLowerBound = mLowerBound + 2
+        mudtFileGDFH.m_EEPROMParameterDataSize = mByteData(mReadPointer) + mByteData(mReadPointer + 1) * &H100
+        mReadPointer = mReadPointer + 2
 
-        mudtFileGDFH.m_FlashDataSize = mByteData(mLowerBound) + mByteData(mLowerBound + 1) * &H100 + mByteData(mLowerBound + 2) * &H10000 + mByteData(mLowerBound + 3) * &H10000 * &H100
-        mLowerBound = mLowerBound + 4
+        mudtFileGDFH.m_FlashDataSize = mByteData(mReadPointer) + mByteData(mReadPointer + 1) * &H100 + mByteData(mReadPointer + 2) * &H10000 + mByteData(mReadPointer + 3) * &H10000 * &H100
+        mReadPointer = mReadPointer + 4
 
         '===
         FillByteArrayToGDFHHead = True

@@ -153,18 +153,18 @@ Friend Class clsDownLoad_Global
     ''' </summary>
     Public Function GetUnitID(ByVal vUnitID As String) As clsUnitID
 
-        Dim mItemCollection As clsUnitID
-        Dim mpUnitIDNumCollection As clsUnitID
+        Dim vUnitIDItem As clsUnitID
+        Dim vFoundUnitID As clsUnitID
 
-        mpUnitIDNumCollection = Nothing
-        For Each mItemCollection In mUnitIDArray
-            If mItemCollection.CheckUnitID(vUnitID) = True Then
-                mpUnitIDNumCollection = mItemCollection
+        vFoundUnitID = Nothing
+        For Each vUnitIDItem In mUnitIDArray
+            If vUnitIDItem.CheckUnitID(vUnitID) = True Then
+                vFoundUnitID = vUnitIDItem
                 Exit For
             End If
         Next
 
-        GetUnitID = mpUnitIDNumCollection
+        GetUnitID = vFoundUnitID
 
     End Function
 

@@ -138,7 +138,7 @@ Friend Class clsELNERO101DnLdData
     ''' </summary>
     Public Function LoadData(ByVal vBinReader As System.IO.BinaryReader, ByVal vDataVersion As String, ByVal vToolVersion As String) As Boolean
         
-        Dim CRCFirst, CRCDataMatrix As Byte
+        Dim CRCFirst, HeaderBlocks As Byte
         Dim tBuffer01 As Byte()
         Dim ByteIndex As Integer
         Dim i, j, vCRCIndex As Integer
@@ -149,7 +149,7 @@ Friend Class clsELNERO101DnLdData
         Dim vUnitProgramVersion As String
         Dim vLen As Integer
         Dim tOneByteBuf As Byte
-        Dim iTemp As Integer
+        Dim vDeclaredLen As Integer
         
         Try
             ' The passed versions are stored before the check, so they stay set even when the
@@ -164,7 +164,7 @@ Friend Class clsELNERO101DnLdData
             
             ' Little-endian length that the string below must match exactly. An immediate zero
             ' byte gives an empty string, which needs a length of 0.
-            iTemp = vBinReader.ReadUInt16
+            vDeclaredLen = vBinReader.ReadUInt16
             vUnitProgramVersion = Nothing
             vLen = 0
             tOneByteBuf = vBinReader.ReadByte
@@ -178,7 +178,7 @@ Friend Class clsELNERO101DnLdData
                     Throw New Exception("File Error")
                 End If
             Loop
-            If (Len(vUnitProgramVersion) <= 501) And (Len(vUnitProgramVersion) = iTemp) Then
+            If (Len(vUnitProgramVersion) <= 501) And (Len(vUnitProgramVersion) = vDeclaredLen) Then
                 mudtFileGDFH.m_SupportUnitVersion = vUnitProgramVersion
             Else
                 tBuffer02 = Nothing
@@ -204,10 +204,10 @@ Friend Class clsELNERO101DnLdData
             ' ByteIndex is still 0 here. The decoded byte is the header size in 256-byte blocks,
             ' so 2 gives a 512-byte header. A 0 gives an empty header, which
             ' FillByteArrayToGDFHHead rejects.
-            CRCDataMatrix = mduGlobalModule.GetCRCDecoderData((CRCFirst + ByteIndex) Mod 256, tBuffer01(0))
-            ReDim tBuffer02(CRCDataMatrix * 256 - 1)
+            HeaderBlocks = mduGlobalModule.GetCRCDecoderData((CRCFirst + ByteIndex) Mod 256, tBuffer01(0))
+            ReDim tBuffer02(HeaderBlocks * 256 - 1)
             tBuffer02 = vBinReader.ReadBytes(tBuffer02.Length)
-            ByteIndex = ByteIndex + CRCDataMatrix * 256
+            ByteIndex = ByteIndex + HeaderBlocks * 256
             If FillByteArrayToGDFHHead(tBuffer02, CRCFirst) = False Then
                 tBuffer02 = Nothing
                 Throw New Exception("AbnormalFileData")
@@ -312,7 +312,7 @@ Friend Class clsELNERO101DnLdData
         Dim DnLdUnit As clsDownloadUnit
         Dim vAddress As Integer
         Dim i, j, k As Integer
-        Dim CRCDataMatrix As Integer
+        Dim vByteOffset As Integer
         Dim vReturnValue As Boolean = False
         Dim vDataLength As Integer
         
@@ -336,34 +336,34 @@ Friend Class clsELNERO101DnLdData
             ' part.
             If mduGlobalModule.CheckCRCSum(vByteData, 0, -1) = True AndAlso _
                CLng(mudtFileGDFH.m_EEPROMParameterDataSize) + CLng(mudtFileGDFH.m_FlashDataSize) <= vByteData.Length Then
-                CRCDataMatrix = 0
+                vByteOffset = 0
                 For i = vByteData.GetLowerBound(0) To vByteData.GetUpperBound(0)
-                    vByteData(i) = GetCRCDecoderData((CRCDataMatrix + vCRCFirst) Mod 256, vByteData(i))
-                    CRCDataMatrix = CRCDataMatrix + 1
+                    vByteData(i) = GetCRCDecoderData((vByteOffset + vCRCFirst) Mod 256, vByteData(i))
+                    vByteOffset = vByteOffset + 1
                 Next
                 
                 mEEPParameterBlocks.Clear()
-                ' From here CRCDataMatrix is the read position in vByteData. It carries on from
+                ' From here vByteOffset is the read position in vByteData. It carries on from
                 ' the end of the EEPROM part into the flash part.
-                CRCDataMatrix = 0
+                vByteOffset = 0
                 ' EEPROM data goes into 64-byte blocks addressed from 112. For example, 150 bytes
                 ' gives blocks at 112, 176 and 240 holding 64, 64 and 22 bytes.
-                Do While CRCDataMatrix < mudtFileGDFH.m_EEPROMParameterDataSize
-                    If (CRCDataMatrix + 64) <= mudtFileGDFH.m_EEPROMParameterDataSize Then
-                        k = 64
+                Do While vByteOffset < mudtFileGDFH.m_EEPROMParameterDataSize
+                    If (vByteOffset + FlashRomConst.gc_EEPROM_DownLoadUnitSize) <= mudtFileGDFH.m_EEPROMParameterDataSize Then
+                        k = FlashRomConst.gc_EEPROM_DownLoadUnitSize
                     Else
-                        k = mudtFileGDFH.m_EEPROMParameterDataSize - CRCDataMatrix
+                        k = mudtFileGDFH.m_EEPROMParameterDataSize - vByteOffset
                     End If
                     
                     ReDim tBuffer01(k - 1)
-                    System.Array.Copy(vByteData, CRCDataMatrix, tBuffer01, 0, tBuffer01.Length)
+                    System.Array.Copy(vByteData, vByteOffset, tBuffer01, 0, tBuffer01.Length)
                     DnLdUnit = mEEPParameterBlocks.Add("")
                     With DnLdUnit
-                        .Address = CRCDataMatrix + vAddress
+                        .Address = vByteOffset + vAddress
                         .DownLoadData = tBuffer01
                     End With
                     tBuffer01 = Nothing
-                    CRCDataMatrix = CRCDataMatrix + k
+                    vByteOffset = vByteOffset + k
                 Loop
                 
                 ' ============= FlashDataBlocks =============
@@ -373,21 +373,21 @@ Friend Class clsELNERO101DnLdData
                 ' Flash data goes into 224-byte blocks addressed from 0. For example, 500 bytes
                 ' gives blocks at 0, 224 and 448 holding 224, 224 and 52 bytes.
                 Do While vAddress < mudtFileGDFH.m_FlashDataSize
-                    If (vAddress + 224) <= mudtFileGDFH.m_FlashDataSize Then
-                        k = 224
+                    If (vAddress + FlashRomConst.gc_DownLoadUnitSize_Old) <= mudtFileGDFH.m_FlashDataSize Then
+                        k = FlashRomConst.gc_DownLoadUnitSize_Old
                     Else
                         k = mudtFileGDFH.m_FlashDataSize - vAddress
                     End If
                     
                     ReDim tBuffer01(k - 1)
-                    System.Array.Copy(vByteData, CRCDataMatrix, tBuffer01, 0, mduGlobalModule.ByteArrayLength(tBuffer01))
+                    System.Array.Copy(vByteData, vByteOffset, tBuffer01, 0, mduGlobalModule.ByteArrayLength(tBuffer01))
                     DnLdUnit = mFlashDataBlocks.Add("")
                     With DnLdUnit
                         .Address = vAddress
                         .DownLoadData = tBuffer01
                     End With
                     tBuffer01 = Nothing
-                    CRCDataMatrix = CRCDataMatrix + k
+                    vByteOffset = vByteOffset + k
                     vAddress = vAddress + k
                 Loop
                 vReturnValue = True
@@ -432,15 +432,15 @@ Friend Class clsELNERO101DnLdData
     Private Function FillByteArrayToGDFHHead(ByRef vHeadArray As Byte(), ByVal vCRCIndex As Integer) As Boolean
         
         Dim vByteBuff As Byte()
-        Dim CRCDataMatrix, i, j, k As Integer
+        Dim vCurrCRCIndex, i, j, k As Integer
         Dim vReturnValue As Boolean = False
         
         Try
             ReDim vByteBuff(vHeadArray.Length - 1)
-            CRCDataMatrix = vCRCIndex
+            vCurrCRCIndex = vCRCIndex
             For i = vByteBuff.GetLowerBound(0) To vByteBuff.GetUpperBound(0)
-                vByteBuff(i) = mduGlobalModule.GetCRCDecoderData(CRCDataMatrix Mod 256, vHeadArray(i))
-                CRCDataMatrix = CRCDataMatrix + 1
+                vByteBuff(i) = mduGlobalModule.GetCRCDecoderData(vCurrCRCIndex Mod 256, vHeadArray(i))
+                vCurrCRCIndex = vCurrCRCIndex + 1
             Next
             If mduGlobalModule.CheckCRCSum(vByteBuff, 0, -1) = True Then
                 ' Field offsets and sizes: structure size at 0 (2), ID block count at 2 (3), ID

@@ -368,25 +368,25 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         ''' ****************************************************************
         Private Function FileBrowser(ByVal vFileNamePath As String, ByRef vFilter As String, ByVal vOpenFlag As Boolean) As String
             ' 定義當前選擇路徑
-            Dim mSelectDialog As FileDialog = Nothing
+            Dim vSelectDialog As FileDialog = Nothing
             ' 檔案命令
             If vOpenFlag Then
                 ' 產生物件
                 OpenFileDialog1.Multiselect = False
                 ' Only the open dialog is supported. When vOpenFlag is False the dialog stays
                 ' Nothing and the path passed in is returned unchanged.
-                mSelectDialog = OpenFileDialog1
+                vSelectDialog = OpenFileDialog1
             End If
             ' 不是 Nothing 時
-            If Not IsNothing(mSelectDialog) Then
+            If Not IsNothing(vSelectDialog) Then
                 ' 篩選檔案
-                mSelectDialog.Filter = vFilter
+                vSelectDialog.Filter = vFilter
                 ' 設定檔名
-                mSelectDialog.FileName = vFileNamePath
+                vSelectDialog.FileName = vFileNamePath
                 ' 選取檔案 成功時
-                If mSelectDialog.ShowDialog = Windows.Forms.DialogResult.OK Then   ' Display the Dialog
+                If vSelectDialog.ShowDialog = Windows.Forms.DialogResult.OK Then   ' Display the Dialog
                     ' 成功時
-                    vFileNamePath = mSelectDialog.FileName
+                    vFileNamePath = vSelectDialog.FileName
                 End If
             End If
             ' 回傳值

@@ -19,7 +19,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Dim vReceivedData() As Byte = Nothing
         Dim vGPSResult() As String
         Dim vHasError As Boolean
-        Dim vErrorMessage As Exception
+        Dim vException As Exception
         Dim vGPSResultLastIndex As Integer
         Select Case venvWorkingEvent
             Case envWorkingEvent.enuAutoRunningTimer
@@ -48,7 +48,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 vGPSResultLastIndex = -1
                 Try
                     vGPSResultLastIndex = vGPSResult.GetUpperBound(0)
-                Catch vErrorMessage
+                Catch vException
                     vHasError = True
                 End Try
                 ' This branch is taken only when GetUpperBound threw, which leaves the index at

@@ -25,8 +25,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         ' port. The scan ends with a failure message once the index passes the last port.
         Dim strDecodedString() As String
         Dim UnitStats As String
-        Dim rtnBool As Boolean
-        Dim myIndater As Integer
+        Dim vHasError As Boolean
+        Dim myLastIndex As Integer
 
         Dim vByteArry1() As Byte
 
@@ -67,23 +67,23 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     ' caller's array.
                     vByteArry1 = vByteArry
                     strDecodedString = UnPackageGPSNMEAString(vByteArry1)
-                    rtnBool = False
-                    ' This -1 stays when GetUpperBound throws, but rtnBool, not this value, marks
+                    vHasError = False
+                    ' This -1 stays when GetUpperBound throws, but vHasError, not this value, marks
                     ' that case.
-                    myIndater = -1
+                    myLastIndex = -1
                     Try
                         ' GetUpperBound throws when UnPackageGPSNMEAString returns Nothing. The
-                        ' catch turns that into rtnBool = True, so an undecodable frame counts as
+                        ' catch turns that into vHasError = True, so an undecodable frame counts as
                         ' a retry. A zero-length array does not throw: its upper bound is -1, and
                         ' it goes to the no-reply branch below, which moves to the next port at
                         ' once without retrying.
-                        myIndater = strDecodedString.GetUpperBound(0)
+                        myLastIndex = strDecodedString.GetUpperBound(0)
                     Catch ex As Exception
-                        rtnBool = True
+                        vHasError = True
                     End Try
 
-                    If (rtnBool = False) Then
-                        If myIndater >= 0 Then
+                    If (vHasError = False) Then
+                        If myLastIndex >= 0 Then
                             ' Only the first field decides success, compared without regard to
                             ' case through UCase. Any other first field counts as no answer from
                             ' this port.
@@ -336,8 +336,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Dim UnitStats As String
 
         Dim strDecodedString() As String
-        Dim rtnBool As Boolean
-        Dim myIndater As Integer
+        Dim vHasError As Boolean
+        Dim myLastIndex As Integer
 
         Dim vByteArry1() As Byte
 
@@ -384,18 +384,18 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 Case envWorkingEvent.enuReceivedUnitMessage
                     vByteArry1 = vByteArry
                     strDecodedString = UnPackageGPSNMEAString(vByteArry1)
-                    rtnBool = False
-                    myIndater = -1
+                    vHasError = False
+                    myLastIndex = -1
                     Try
                         ' Same decoding rule as in StateMachine_AutoScan: Nothing counts as
                         ' undecodable and is retried, and an empty array counts as a wrong reply.
-                        myIndater = strDecodedString.GetUpperBound(0)
+                        myLastIndex = strDecodedString.GetUpperBound(0)
                     Catch ex As Exception
-                        rtnBool = True
+                        vHasError = True
                     End Try
 
-                    If (rtnBool = False) Then
-                        If myIndater >= 0 Then
+                    If (vHasError = False) Then
+                        If myLastIndex >= 0 Then
                             If UCase(strDecodedString(0)) = "ASACK" Then
                                 '----------------------------------------------------------------------
                                 UnitStats = " : GPS記錄資訊 = 不明"

@@ -304,7 +304,7 @@ ErrHand:
         CheckLinkStats = ret
     End Function
 
-    Private Function SendNEMAMessageToDevice(ByVal vMessage As String, Optional ByVal vThrowError As Boolean = True, Optional ByVal vShowMwssage As Boolean = False) As Boolean
+    Private Function SendNMEAMessageToDevice(ByVal vMessage As String, Optional ByVal vThrowError As Boolean = True, Optional ByVal vShowMwssage As Boolean = False) As Boolean
         Dim ret As Boolean = False
         Dim dt As Date = Now
         Dim wrtCMDBytes As Byte()
@@ -317,7 +317,7 @@ ErrHand:
                 ret = True
             End If
         End If
-        SendNEMAMessageToDevice = ret
+        SendNMEAMessageToDevice = ret
     End Function
 
 #Region "Operator"

@@ -531,13 +531,13 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     ''' </summary>
     Private Function HelloToDevice(Optional ByVal vClearUnitImage As Boolean = False, Optional ByVal vThrowError As Boolean = True, Optional ByVal vShowMwssage As Boolean = False) As Boolean
 
-        HelloToDevice = SendNEMAMessageToDevice("$GSHLO", vThrowError, vShowMwssage)
+        HelloToDevice = SendNMEAMessageToDevice("$GSHLO", vThrowError, vShowMwssage)
 
     End Function
 
     Private Function LinkToDevice(Optional ByVal vClearUnitImage As Boolean = False, Optional ByVal vThrowError As Boolean = True, Optional ByVal vShowMwssage As Boolean = False) As Boolean
 
-        LinkToDevice = SendNEMAMessageToDevice("$GSLNK", vThrowError, vShowMwssage)
+        LinkToDevice = SendNMEAMessageToDevice("$GSLNK", vThrowError, vShowMwssage)
 
     End Function
 End Class

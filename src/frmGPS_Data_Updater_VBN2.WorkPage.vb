@@ -9,10 +9,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     Private Function LoadDataFromFile_APD() As Boolean
 
         Dim vBinReader As System.IO.BinaryReader = Nothing
-        Dim Inp_ReadByte As Byte 'Ascii
-        Dim stm_IndexCh As Integer
-        Dim mFileName As String
-        Dim vISM_FCB_Stream As FileStream = Nothing
+        Dim vReadByte As Byte 'Ascii
+        Dim vCharCount As Integer
+        Dim vFileName As String
+        Dim vFileStream As FileStream = Nothing
         Dim vResult As Boolean
 
         Try
@@ -32,31 +32,31 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
             ' previous file.
             mDownloadData_Global = New clsDownLoad_Global
 
-            mFileName = Trim(txtFileName.Text)
-            If System.IO.File.Exists(mFileName) Then
+            vFileName = Trim(txtFileName.Text)
+            If System.IO.File.Exists(vFileName) Then
 
-                vISM_FCB_Stream = New FileStream(mFileName, FileMode.Open, FileAccess.Read)
-                vBinReader = New System.IO.BinaryReader(vISM_FCB_Stream)
+                vFileStream = New FileStream(vFileName, FileMode.Open, FileAccess.Read)
+                vBinReader = New System.IO.BinaryReader(vFileStream)
 
                 Dim vHeaderLength As UInt16
                 Dim vHeaderString As String
-                Dim vFileVersion As String
                 Dim vDataVersion As String
+                Dim vToolVersion As String
 
                 ' Header layout is a UInt16 length, then that many single-byte characters, then a
                 ' zero byte. Example: length 5, five characters and one zero byte make eight bytes
                 ' in all.
                 vHeaderLength = vBinReader.ReadUInt16
                 vHeaderString = Nothing
-                stm_IndexCh = 0
-                Inp_ReadByte = CType(vBinReader.ReadByte, Byte)
+                vCharCount = 0
+                vReadByte = CType(vBinReader.ReadByte, Byte)
                 ' At most 13 characters are accepted. A 14th character raises the counter to 14
                 ' and throws before the terminator is looked for.
-                Do Until Inp_ReadByte = CType(0, Byte)
-                    vHeaderString = vHeaderString & Chr(Inp_ReadByte)
-                    Inp_ReadByte = CType(vBinReader.ReadByte, Byte)
-                    stm_IndexCh = stm_IndexCh + 1
-                    If stm_IndexCh > 13 Then
+                Do Until vReadByte = CType(0, Byte)
+                    vHeaderString = vHeaderString & Chr(vReadByte)
+                    vReadByte = CType(vBinReader.ReadByte, Byte)
+                    vCharCount = vCharCount + 1
+                    If vCharCount > 13 Then
                         Throw New Exception("File Error")
                     End If
                 Loop
@@ -67,18 +67,18 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     Throw New Exception("File Error")
                 End If
 
-                vFileVersion = vHeaderString
+                vDataVersion = vHeaderString
 
                 vHeaderLength = vBinReader.ReadUInt16
                 vHeaderString = Nothing
-                stm_IndexCh = 0
-                Inp_ReadByte = CType(vBinReader.ReadByte, Byte)
-                ' The data version uses the same layout, capped at 501 characters.
-                Do Until Inp_ReadByte = CType(0, Byte)
-                    vHeaderString = vHeaderString & Chr(Inp_ReadByte)
-                    Inp_ReadByte = CType(vBinReader.ReadByte, Byte)
-                    stm_IndexCh = stm_IndexCh + 1
-                    If stm_IndexCh > 501 Then
+                vCharCount = 0
+                vReadByte = CType(vBinReader.ReadByte, Byte)
+                ' The tool version list uses the same layout, capped at 501 characters.
+                Do Until vReadByte = CType(0, Byte)
+                    vHeaderString = vHeaderString & Chr(vReadByte)
+                    vReadByte = CType(vBinReader.ReadByte, Byte)
+                    vCharCount = vCharCount + 1
+                    If vCharCount > 501 Then
                         Throw New Exception("File Error")
                     End If
                 Loop
@@ -87,23 +87,23 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     Throw New Exception("File Error")
                 End If
 
-                vDataVersion = vHeaderString
+                vToolVersion = vHeaderString
 
-                ' vHeaderString still holds the data version here. The first matching tool version
-                ' wins. The reader is handed over positioned just after the second zero byte, so
-                ' LoadData must continue reading from there.
+                ' vHeaderString still holds the tool version list here. The first matching tool
+                ' version wins. The reader is handed over positioned just after the second zero
+                ' byte, so LoadData must continue reading from there.
                 If CheckVersion("TYAT01.0000", vHeaderString) Then
                     mDownloadData = New clsELNERO101DnLdData
                     mDownloadData.FileName = Trim(txtFileName.Text)
                     mDownloadData.ToolVersion = "TYAT01.0000"
-                    vResult = mDownloadData.LoadData(vBinReader, vFileVersion, vDataVersion)
+                    vResult = mDownloadData.LoadData(vBinReader, vDataVersion, vToolVersion)
                     mDownloadData_Global.DataVersion_Newer = False
 
                 ElseIf CheckVersion("TCJB01.0000", vHeaderString) Then
                     mDownloadData_CJ_vB = New clsDnLdData_CJ_vB
                     mDownloadData_CJ_vB.FileName = Trim(txtFileName.Text)
                     mDownloadData_CJ_vB.ToolVersion = "TCJB01.0000"
-                    vResult = mDownloadData_CJ_vB.LoadData(vBinReader, vFileVersion, vDataVersion)
+                    vResult = mDownloadData_CJ_vB.LoadData(vBinReader, vDataVersion, vToolVersion)
                     mDownloadData_Global.DataVersion_Newer = True
 
                 Else
@@ -185,9 +185,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 vBinReader.Close()
                 vBinReader = Nothing
             End If
-            If Not IsNothing(vISM_FCB_Stream) Then
-                vISM_FCB_Stream.Close()
-                vISM_FCB_Stream = Nothing
+            If Not IsNothing(vFileStream) Then
+                vFileStream.Close()
+                vFileStream = Nothing
             End If
         End Try
 
@@ -607,7 +607,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
     End Sub
     Public Sub StateMachine_Ready()
-        Dim msgStr As String
+        Dim vCommPortName As String
 
         Try
             Select Case stm_udtNmlStsMachineParm.EventType
@@ -627,8 +627,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     m_COMPortChange_Lock = True
                     ComboComPort.Items.Clear()
 
-                    For Each msgStr In My.Computer.Ports.SerialPortNames
-                        ComboComPort.Items.Add(msgStr)
+                    For Each vCommPortName In My.Computer.Ports.SerialPortNames
+                        ComboComPort.Items.Add(vCommPortName)
                     Next
                     m_COMPortChange_Lock = False
 

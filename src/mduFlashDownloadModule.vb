@@ -4,7 +4,7 @@ Option Compare Binary
 
 Module mduFlashDownloadModule
 
-    Enum MessageType
+    Enum StringMaxSize
         VersionMaxSize = 8                  '版本名稱最大長度
         ToolVersionMaxSize = 12             '軟體版本名稱最大長度
         UnitIDMaxSize = 10                  '機器號碼最大長度

@@ -823,17 +823,17 @@ ExitSection:
     Public Function CheckVersion(ByVal vBeCheckVersion As String, ByVal vVersionSource As String) As Boolean
         Dim i As Integer, strTemp As String, strVersion() As String
         Dim strAry() As String '這程式是用來搜尋vb內部版本號小數點以下
-        Dim strCommand As String
+        Dim strVersionName As String
         Dim tReturn As Boolean
         tReturn = False
 
         strAry = Split(vBeCheckVersion, ".")
-        strCommand = UCase(strAry(0))
+        strVersionName = UCase(strAry(0))
         strVersion = Split(vVersionSource, ",")
         For i = strVersion.GetLowerBound(0) To strVersion.GetUpperBound(0)
             strTemp = strVersion(i)
             strAry = Split(strTemp, ".")
-            If strCommand = UCase(strAry(0)) Then
+            If strVersionName = UCase(strAry(0)) Then
                 tReturn = True
                 Exit For
             End If
