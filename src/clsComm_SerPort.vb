@@ -314,18 +314,16 @@ Friend Class clsComm_SerPort
     Public Function SendDataToUnit(ByRef vByteData() As Byte, ByVal vFrameSpaceInterval As enuFrameSpaceInterval, ByVal vTimeOut As enuUnitTimeOutInterval, ByVal vFastResponse As Integer, ByVal vComm_USB As Boolean) As Boolean
         Dim csWriteData() As Byte = Nothing
         Dim vRetFlag As Boolean = False
-        Dim vStateMachine As enuCommFrameStateMachine
         Dim vResponseMessage As udtResponseMessage
         ' This counts every call, including refused ones.
         m_TstCount_Aux = m_TstCount_Aux + 1
 
         Try
             If Me.IsOpen Then
-                vStateMachine = Me.m_StateMachine_CommFrame
                 ' A send is refused, returning False with no event, unless the port is open and
                 ' the frame state is Ready. The state stays SendMessage until the worker sets
                 ' Ready, so a second send during a wait is refused.
-                If vStateMachine = enuCommFrameStateMachine.enuFrameState_Ready AndAlso _
+                If Me.m_StateMachine_CommFrame = enuCommFrameStateMachine.enuFrameState_Ready AndAlso _
                 (m_Stats_Comm = enuCommuStats.enuComm_OpenGPS Or m_Stats_Comm = enuCommuStats.enuComm_OpenLink) Then
 
                     ' This must run before mFastResponseLength is set, because it resets that

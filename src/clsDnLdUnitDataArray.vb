@@ -73,12 +73,11 @@ Friend Class clsDnLdUnitDataArray
     End Sub
 
     ''' <summary>
-    ''' Always removes item 1, because the items shift down after each removal. The return value
-    ''' is never set, so it is always 0.
+    ''' Always removes item 1, because the items shift down after each removal.
     ''' </summary>
-    Public Function Clear() As Integer
+    Public Sub Clear()
         While Me.Count > 0
             Me.Remove(1)
         End While
-    End Function
+    End Sub
 End Class

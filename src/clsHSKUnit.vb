@@ -36,13 +36,9 @@ Friend Class clsHSKUnit
             HSKByteArray = m_HSK_CodeArray
         End Get
         Set(ByVal Value As Byte())
-            Dim vLowerBound As Integer
-            Dim vSpecBytes As Integer
-            vLowerBound = 0
-            vSpecBytes = m_HSK_CodeArray.GetUpperBound(0) - LBound(m_HSK_CodeArray) + 1
             ' Copies exactly 8 bytes from the start of Value. A shorter array makes Array.Copy
             ' throw.
-            Array.Copy(Value, 0, m_HSK_CodeArray, vLowerBound, vSpecBytes)
+            Array.Copy(Value, 0, m_HSK_CodeArray, 0, m_HSK_CodeArray.GetUpperBound(0) - LBound(m_HSK_CodeArray) + 1)
             mUnitLoadedFlag = DataOK
         End Set
     End Property

@@ -382,8 +382,6 @@ PROC_NothingData:
     Private Function PrepareSubGroupMessageWithData(ByVal vSGroupType As SubGroupPattern) As Byte()
         ' Upper bound is the data length, giving 1 + n bytes: code, then data.
         Dim vbuf(1 + ByteArrayLength(mDataTable) - 1) As Byte
-        Dim vaddr As Integer
-        Dim i As Integer
 
         vbuf(0) = vSGroupType
         System.Array.Copy(mDataTable, 0, vbuf, 1, ByteArrayLength(mDataTable))

@@ -27,9 +27,7 @@ Public Class clsSelfPropertys
     End Property
 
     Private Sub InitAppProperty()
-        Dim currDIR As String
-        currDIR = System.IO.Directory.GetCurrentDirectory
-        m_FullPathName = currDIR + "\" + m_AppNAme & ".ptv"
+        m_FullPathName = System.IO.Directory.GetCurrentDirectory + "\" + m_AppNAme & ".ptv"
         If System.IO.File.Exists(m_FullPathName) Then
             Dim vstmFile As System.IO.Stream
             Dim vstm As System.IO.StreamReader
@@ -75,11 +73,7 @@ Public Class clsSelfPropertys
     Public Sub SavePropertys()
         Try
             Me.TrimToSize()
-            Dim currdir As String
-            currdir = System.IO.Directory.GetCurrentDirectory
             Dim vStr As String
-            Dim vKeys As System.Collections.ICollection
-            Dim vkeyd As String
             Dim vVal As String
 
             Dim vstmFile As System.IO.Stream
@@ -91,12 +85,10 @@ Public Class clsSelfPropertys
             Try
                 vstm.BaseStream.Seek(0, System.IO.SeekOrigin.Begin)
 
-                vKeys = Me.Keys
                 ' Keys are written in sorted order.
-                For Each o As String In vKeys
-                    vkeyd = o
-                    vVal = Me.Item(vkeyd)
-                    vStr = vkeyd + "," + vVal
+                For Each vKey As String In Me.Keys
+                    vVal = Me.Item(vKey)
+                    vStr = vKey + "," + vVal
                     vstm.WriteLine(vStr)
                 Next
             Catch ex As Exception

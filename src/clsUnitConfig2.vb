@@ -47,11 +47,9 @@ Friend Class clsUnitConfig2
 	
 	Private Function GetMyByteArray() As Byte()
 		Dim msg(32) As Byte
-		Dim UpdateOK As Boolean
-		Dim ByteCount, i As Integer
+		Dim ByteCount As Integer
 		Dim UnitIDByteArray() As Byte
 		Dim crc16 As stCRC16
-		Dim NewRandom As New clsRandom
 		ByteCount = 0
 		ByteCount = FillByteData(msg, ConstDefine_Config2.enuMyTableFullSize, ByteCount) 'Byte 0
 		ByteCount = FillByteData(msg, ConstDefine_Config2.enuMyTableSize, ByteCount) 'Byte 1
@@ -67,12 +65,10 @@ Friend Class clsUnitConfig2
 		crc16 = GetCRCSum(msg, 1, 15)
 		ByteCount = FillByteData(msg, crc16.mCRCSum16Hi, ByteCount)
 		ByteCount = FillByteData(msg, crc16.mCRCSum16Low, ByteCount)
-		UpdateOK = CheckCRCSum(msg, 1, 17)
 		GetMyByteArray = msg
 	End Function
 	Private Sub SetMyByteArray(ByRef vData() As Byte)
 		Dim UnitIDByteArray() As Byte
-		Dim UnitIDData() As Byte
 		Dim i As Integer
 		Dim ByteCount As Integer
 		Dim ByteSize As Byte
@@ -87,7 +83,6 @@ Friend Class clsUnitConfig2
 					UnitIDByteArray = LoadNBytesData(vData, 12, ByteCount) 'Byte 3 to 14
 					If CheckCRCSum(UnitIDByteArray, 0, -1) Then
 						ReDim Preserve UnitIDByteArray(9) 'swap crc16 data out
-						ReDim UnitIDData(UnitIDByteArray.GetUpperBound(0))
 						For i = 0 To UnitIDByteArray.GetUpperBound(0)
 							If i = 0 Then
 								mUnitID = Chr(UnitIDByteArray(i))

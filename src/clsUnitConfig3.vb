@@ -118,7 +118,6 @@ Friend Class clsUnitConfig3
 	End Sub
 	Private Function GetMyByteArray() As Byte()
 		Dim msg(16) As Byte
-		Dim UpdateOK As Boolean
 		Dim ByteCount As Integer
 		Dim crc16 As stCRC16
 		ByteCount = 0
@@ -137,7 +136,6 @@ Friend Class clsUnitConfig3
 		GetMyByteArray = msg
 	End Function
 	Private Sub SetMyByteArray(ByRef vData() As Byte)
-		Dim i As Integer
 		Dim ByteCount As Integer
 		Dim ByteSize As Byte
 		Dim DataVersion As Integer

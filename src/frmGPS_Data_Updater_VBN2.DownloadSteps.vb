@@ -15,8 +15,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         ' Handles one event per call. The timer event sends the link request, a received frame is
         ' parsed as the unit's reply, and a frame timeout shows the recovery text and moves to
         ' FaileNextState.
-        Dim vSendObjResult As Boolean
-        Dim vReceivedData() As Byte = Nothing
         Dim vGPSResult() As String
         Dim vHasError As Boolean
         Dim vException As Exception
@@ -30,8 +28,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     ' On a False result the machine goes straight to the fail state. On success
                     ' only a line break is written, and the state waits for the reply or a frame
                     ' timeout.
-                    vSendObjResult = LinkToDevice(False, True, True)
-                    If vSendObjResult = False Then Call SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState) Else Call ShowWorkingMessage(Nothing, False, vbCrLf)
+                    If LinkToDevice(False, True, True) = False Then Call SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState) Else Call ShowWorkingMessage(Nothing, False, vbCrLf)
                 Else
                     ' A timer event while AutoRunning is False is treated as a program fault, not
                     ' a unit fault.
@@ -40,8 +37,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 End If
 
             Case envWorkingEvent.enuReceivedUnitMessage
-                vReceivedData = vByteArry
-                vGPSResult = UnPackageGPSNMEAString(vReceivedData)
+                vGPSResult = UnPackageGPSNMEAString(vByteArry)
                 vHasError = False
                 ' Preset to -1 so that, when GetUpperBound throws below, the index still reads as
                 ' "no elements" in the test that follows.

@@ -28,7 +28,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Dim vHasError As Boolean
         Dim myLastIndex As Integer
 
-        Dim vByteArry1() As Byte
 
         Try
             ' There is no Case Else, so any other event is ignored in this state.
@@ -63,10 +62,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     End If
                     '--------------------------------------------------------------------------
                 Case envWorkingEvent.enuReceivedUnitMessage
-                    ' Only the array reference is copied, so the bytes are shared with the
-                    ' caller's array.
-                    vByteArry1 = vByteArry
-                    strDecodedString = UnPackageGPSNMEAString(vByteArry1)
+                    strDecodedString = UnPackageGPSNMEAString(vByteArry)
                     vHasError = False
                     ' This -1 stays when GetUpperBound throws, but vHasError, not this value, marks
                     ' that case.
@@ -339,7 +335,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Dim vHasError As Boolean
         Dim myLastIndex As Integer
 
-        Dim vByteArry1() As Byte
 
         Try
             Select Case venvWorkingEvent
@@ -382,8 +377,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
                     '--------------------------------------------------------------------------
                 Case envWorkingEvent.enuReceivedUnitMessage
-                    vByteArry1 = vByteArry
-                    strDecodedString = UnPackageGPSNMEAString(vByteArry1)
+                    strDecodedString = UnPackageGPSNMEAString(vByteArry)
                     vHasError = False
                     myLastIndex = -1
                     Try

@@ -31,14 +31,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         If IsNothing(mCurrLinkUnit) = False Then        ' 報存重試資料
             wrtReTryCounter = IIf(vRetryFlag = True, mCurrLinkUnit.RetryCounter, -1)
             If IsNothing(mCurrLinkUnit.RecheckData) = False Then
-                Dim vReCheckData() As Byte
-                ReDim vReCheckData(mCurrLinkUnit.RecheckData.GetUpperBound(0))
-                mCurrLinkUnit.RecheckData.CopyTo(vReCheckData, 0)
                 mCurrLinkUnit = Nothing
             End If
         End If
-        Dim wrtLinkPattern As clsLinkUnit.SubGroupPattern = CType(vSubPattern, clsLinkUnit.SubGroupPattern)
-        mCurrLinkUnit = PrepareLinkUnit(vNormalStatusMachineParm, wrtLinkPattern, vData, vAddress, vSize)       ' 準備一個封包內容
+        mCurrLinkUnit = PrepareLinkUnit(vNormalStatusMachineParm, vSubPattern, vData, vAddress, vSize)       ' 準備一個封包內容
         If IsNothing(mCurrLinkUnit) = False Then
             mCurrLinkUnit.RetryCounter = wrtReTryCounter                                        ' 加入retry 計數器
             wrtByte = mclsRandom.CurrentRandomByteData(mclsRandom.RandomInex)           ' 取出密碼
@@ -94,7 +90,6 @@ ErrHand:
     ''' </summary>
     Private Function PrepareLinkUnit(ByRef vNormalStatusMachineParm As udtNormalStatusMachineParm, ByVal vSubPattern As clsLinkUnit.SubGroupPattern, ByRef vData As Byte(), ByVal vAddress As Integer, ByVal vSize As Integer) As clsLinkUnit
         Dim wrtPatternData As Boolean = True
-        Dim wrtData() As Byte
         Dim wrtLinkUnit As clsLinkUnit = New clsLinkUnit        ' 產生一個新的單元
         ' Default two-byte table, kept for Hello_Ext when no unit ID or valid handshake data is
         ' found.
@@ -306,7 +301,6 @@ ErrHand:
 
     Private Function SendNMEAMessageToDevice(ByVal vMessage As String, Optional ByVal vThrowError As Boolean = True, Optional ByVal vShowMwssage As Boolean = False) As Boolean
         Dim ret As Boolean = False
-        Dim dt As Date = Now
         Dim wrtCMDBytes As Byte()
         wrtCMDBytes = PackageGPSNMEACode(vMessage)
         ' Switches the port into GPS mode before sending; -1 is passed as the fast response
@@ -379,7 +373,6 @@ ErrHand:
 
     Private Function UpLoadUnitStatus(ByRef vNormalStatusMachineParm As udtNormalStatusMachineParm) As Boolean
         Dim wrtData() As Byte
-        Dim wrtString As String
         Dim ret As Boolean = False
         ' Only the first reply byte is used, shown as hex. An empty reply clears the display and
         ' returns False.
@@ -387,7 +380,6 @@ ErrHand:
             ReDim wrtData(mCurrLinkUnit.UnitResponseData.GetUpperBound(0))
             mCurrLinkUnit.UnitResponseData.CopyTo(wrtData, 0)
             Me.ShowDownloadInformation(DecoderUnitStatus(Hex$(wrtData(0)), False), enuUnitInformation.UnitStatus)      ' 顯示在畫面上
-            wrtString = DecoderUnitStatus(Hex$(wrtData(0)), True)
             ret = True
         Else
             ' 顯示在畫面上

@@ -67,11 +67,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 End If
 
             Case envWorkingEvent.enuReceivedUnitMessage
-                Dim strArry() As String
-                Dim vByValArray As Byte()
-                vByValArray = vByteArry
-
-                strArry = UnPackageGPSNMEAString(vByValArray)
+                Call UnPackageGPSNMEAString(vByteArry)
 
             Case envWorkingEvent.enuOneSecondTimer
                 stm_WaitDeviceTimer -= 1
@@ -124,10 +120,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
             Case envWorkingEvent.enuReceivedUnitMessage
                 Dim strArry() As String
-                Dim vByValArray As Byte()
-                vByValArray = vByteArry
-
-                strArry = UnPackageGPSNMEAString(vByValArray)
+                strArry = UnPackageGPSNMEAString(vByteArry)
                 Dim vError As Boolean
                 vError = False
                 Dim vUpper As Integer

@@ -49,12 +49,12 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 vHeaderLength = vBinReader.ReadUInt16
                 vHeaderString = Nothing
                 vCharCount = 0
-                vReadByte = CType(vBinReader.ReadByte, Byte)
+                vReadByte = vBinReader.ReadByte
                 ' At most 13 characters are accepted. A 14th character raises the counter to 14
                 ' and throws before the terminator is looked for.
-                Do Until vReadByte = CType(0, Byte)
+                Do Until vReadByte = 0
                     vHeaderString = vHeaderString & Chr(vReadByte)
-                    vReadByte = CType(vBinReader.ReadByte, Byte)
+                    vReadByte = vBinReader.ReadByte
                     vCharCount = vCharCount + 1
                     If vCharCount > 13 Then
                         Throw New Exception("File Error")
@@ -72,11 +72,11 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 vHeaderLength = vBinReader.ReadUInt16
                 vHeaderString = Nothing
                 vCharCount = 0
-                vReadByte = CType(vBinReader.ReadByte, Byte)
+                vReadByte = vBinReader.ReadByte
                 ' The tool version list uses the same layout, capped at 501 characters.
-                Do Until vReadByte = CType(0, Byte)
+                Do Until vReadByte = 0
                     vHeaderString = vHeaderString & Chr(vReadByte)
-                    vReadByte = CType(vBinReader.ReadByte, Byte)
+                    vReadByte = vBinReader.ReadByte
                     vCharCount = vCharCount + 1
                     If vCharCount > 501 Then
                         Throw New Exception("File Error")
@@ -301,11 +301,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
     Private Sub SelfPropertys_Save()
 
-        Dim strComPortName As String
         m_PropertySet.SetValue(mc_UpDate_FileName, txtFileName.Text)
-        strComPortName = ComboComPort.Text
         ' The combo box text is saved, not m_ComPort.ComPortName.
-        m_PropertySet.SetValue(mc_UpDate_COMPortName, strComPortName)
+        m_PropertySet.SetValue(mc_UpDate_COMPortName, ComboComPort.Text)
         m_PropertySet.SavePropertys()
 
     End Sub
@@ -408,24 +406,18 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
 
     Private Sub ShowDownLoadMessage_Abnormal(ByRef vMessage As String)
-        Dim vAppend As Boolean = False
-        Dim vAppendStr As String = vbNewLine
         txtMessage.ForeColor = ColorTranslator.FromOle(mcColorDownload_Abnormal)
-        Call ShowWorkingMessage(vMessage, vAppend, vAppendStr)
+        Call ShowWorkingMessage(vMessage)
 
     End Sub
     Private Sub ShowDownLoadMessage_OK(ByRef vMessage As String)
-        Dim vAppend As Boolean = False
-        Dim vAppendStr As String = vbNewLine
         txtMessage.ForeColor = ColorTranslator.FromOle(16711680)
-        Call ShowWorkingMessage(vMessage, vAppend, vAppendStr)
+        Call ShowWorkingMessage(vMessage)
 
     End Sub
     Private Sub ShowDownLoadMessage_Normal(ByRef vMessage As String)
-        Dim vAppend As Boolean = False
-        Dim vAppendStr As String = vbNewLine
         txtMessage.ForeColor = Color.Black
-        Call ShowWorkingMessage(vMessage, vAppend, vAppendStr)
+        Call ShowWorkingMessage(vMessage)
     End Sub
     ''' <summary>
     ''' With vAppend, only the text before the first vAppendStr is kept, so at most one appended

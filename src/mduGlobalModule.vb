@@ -400,7 +400,6 @@ ExitHSect:
     Public Function GetCRCSum(ByRef puchMsg() As Byte, Optional ByVal vIndex As Integer = 0, Optional ByVal usDataLen As Integer = -1) As stCRC16
         Dim tatgetdata() As Byte
         Dim t As stCRC16
-        Dim SUMLen As Integer
 
         '*>[12D] [20100319] 修正取 crc 問題.
         If usDataLen > 0 Then
@@ -409,9 +408,8 @@ ExitHSect:
             ReDim tatgetdata(ByteArrayLength(puchMsg) - 1 - vIndex)
         End If
         System.Array.Copy(puchMsg, vIndex, tatgetdata, 0, ByteArrayLength(tatgetdata))
-        SUMLen = ByteArrayLength(tatgetdata)
 
-        CRC16_2(tatgetdata, SUMLen, t.mCRCSum16Hi, t.mCRCSum16Low)
+        CRC16_2(tatgetdata, ByteArrayLength(tatgetdata), t.mCRCSum16Hi, t.mCRCSum16Low)
         '*>[12D]
         GetCRCSum = t
     End Function

@@ -69,7 +69,7 @@ Module mduWorkingPage
         ' This covers only the characters between '$' and '*', because the last five bytes are
         ' always '*', two digits, CR and LF.
         For i = 1 To (lbyReturnCode.GetUpperBound(0) - 5)
-            lbyXOrSum = CByte(lbyXOrSum Xor lbyReturnCode(i))
+            lbyXOrSum = lbyXOrSum Xor lbyReturnCode(i)
         Next
 
         ' The digits are upper-case hex, high nibble first.
@@ -109,7 +109,7 @@ Module mduWorkingPage
                         Exit For
                     End If
                     lStringValue &= Chr(vByteArray(i))
-                    lXOrSum = CByte(lXOrSum Xor vByteArray(i))
+                    lXOrSum = lXOrSum Xor vByteArray(i)
                 Next
             End If
         End If
@@ -124,7 +124,6 @@ Module mduWorkingPage
 
 
         Dim lFillSizeString As String
-        Dim lReturnCode As String
 
 
         If vLeadDirectFlag Then
@@ -144,9 +143,7 @@ Module mduWorkingPage
         ' Because the tail is taken, a padded result longer than vSize loses its leading
         ' characters, even with trailing padding. For example, a padded "12345" at size 3 gives
         ' "345".
-        lReturnCode = Mid(lFillSizeString, Len(lFillSizeString) - vSize + 1, vSize)
-
-        StringFixSize = lReturnCode
+        StringFixSize = Mid(lFillSizeString, Len(lFillSizeString) - vSize + 1, vSize)
 
     End Function
 
