@@ -37,8 +37,8 @@ Friend Class clsDnLdData_CJ_vB
         mFlashDataBlocks = New clsDnLdUnitDataArray
         mEEPParameterBlocks = New clsDnLdUnitDataArray
 
-        ReDim mudtFileGDFH.m_DataMatrixEncoderArray(255)
-        ReDim mudtFileGDFH.m_DataMatrixDecoderArray(255)
+        ReDim mudtFileGDFH.m_DataMatrixEncoderArray(LocalConstantDefine.ArrayMatrixUpperBoundary)
+        ReDim mudtFileGDFH.m_DataMatrixDecoderArray(LocalConstantDefine.ArrayMatrixUpperBoundary)
     End Sub
     Public ReadOnly Property UnitIDArray() As clsUnitIDArray
         Get
@@ -536,7 +536,7 @@ Friend Class clsDnLdData_CJ_vB
 
         ' A 256-entry table that sets, for each byte position in a block, where that byte
         ' moves when unscrambled.
-        For mCounter = 0 To 255
+        For mCounter = LocalConstantDefine.ArrayMatrixLowerBoundary To LocalConstantDefine.ArrayMatrixUpperBoundary
             mudtFileGDFH.m_DataMatrixDecoderArray(mCounter) = mByteData(mReadPointer)
             mReadPointer = mReadPointer + 1
         Next

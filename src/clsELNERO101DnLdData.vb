@@ -63,8 +63,8 @@ Friend Class clsELNERO101DnLdData
         mFlashDataBlocks = New clsDnLdUnitDataArray
         mEEPParameterBlocks = New clsDnLdUnitDataArray
         
-        mudtFileGDFH.m_DataMatrixEncoderArray = New Integer(255) {}
-        mudtFileGDFH.m_DataMatrixDecoderArray = New Integer(255) {}
+        mudtFileGDFH.m_DataMatrixEncoderArray = New Integer(LocalConstantDefine.ArrayMatrixUpperBoundary) {}
+        mudtFileGDFH.m_DataMatrixDecoderArray = New Integer(LocalConstantDefine.ArrayMatrixUpperBoundary) {}
         
     End Sub
     
@@ -456,7 +456,7 @@ Friend Class clsELNERO101DnLdData
                 j = j + 1
                 mudtFileGDFH.m_TotalUserUnitID = (vByteBuff(j + 2) * &H10000 + vByteBuff(j + 1) * &H100 + vByteBuff(j))
                 j = j + 3
-                For k = 0 To 255
+                For k = LocalConstantDefine.ArrayMatrixLowerBoundary To LocalConstantDefine.ArrayMatrixUpperBoundary
                     mudtFileGDFH.m_DataMatrixDecoderArray(k) = vByteBuff(j)
                     j = j + 1
                 Next

@@ -403,11 +403,11 @@ PROC_NothingData:
         vaddr = mAddress        '起始記憶體位址
         vbuf(vTableIndex) = vSGroupType
         vTableIndex = vTableIndex + 1
-        For i = 4 To 1 Step -1      '寫入 4 點記憶體位址資料
+        For i = gcLinkUnitAddressSize_New To 1 Step -1      '寫入 4 點記憶體位址資料
             vbuf(vTableIndex + (i - 1)) = vaddr Mod 256
             vaddr = vaddr \ 256
         Next i
-        vbuf(vTableIndex + 4) = QueuyDataSize Mod 256
+        vbuf(vTableIndex + gcLinkUnitAddressSize_New) = QueuyDataSize Mod 256
 
         PrepareSubGroupMessageWithAddressAndSize_New = vbuf
     End Function
@@ -426,11 +426,11 @@ PROC_NothingData:
         vaddr = mAddress        '起始記憶體位址
         vbuf(vTableIndex) = vSGroupType
         vTableIndex = vTableIndex + 1
-        For i = 3 To 1 Step -1      '寫入 3 點記憶體位址資料
+        For i = gcLinkUnitAddressSize_Old To 1 Step -1      '寫入 3 點記憶體位址資料
             vbuf(vTableIndex + (i - 1)) = vaddr Mod 256
             vaddr = vaddr \ 256
         Next i
-        vbuf(vTableIndex + 3) = QueuyDataSize Mod 256
+        vbuf(vTableIndex + gcLinkUnitAddressSize_Old) = QueuyDataSize Mod 256
 
         PrepareSubGroupMessageWithAddressAndSize_Old = vbuf
     End Function
@@ -449,11 +449,11 @@ PROC_NothingData:
         vaddr = mAddress        '起始記憶體位址
         vbuf(vTableIndex) = vSGroupType
         vTableIndex = vTableIndex + 1
-        For i = 4 To 1 Step -1      '寫入 4 點記憶體位址資料
+        For i = gcLinkUnitAddressSize_New To 1 Step -1      '寫入 4 點記憶體位址資料
             vbuf(vTableIndex + (i - 1)) = vaddr Mod 256
             vaddr = vaddr \ 256
         Next i
-        vbuf(vTableIndex + 4) = mDataTable.Length Mod 256
+        vbuf(vTableIndex + gcLinkUnitAddressSize_New) = mDataTable.Length Mod 256
         System.Array.Copy(mDataTable, 0, vbuf, 6, mDataTable.Length)
 
         PrepareSubGroupMessageWithAddressAndSizeAndDatas_New = vbuf
@@ -472,11 +472,11 @@ PROC_NothingData:
         vaddr = mAddress        '起始記憶體位址
         vbuf(vTableIndex) = vSGroupType
         vTableIndex = vTableIndex + 1
-        For i = 3 To 1 Step -1      '寫入 3 點記憶體位址資料
+        For i = gcLinkUnitAddressSize_Old To 1 Step -1      '寫入 3 點記憶體位址資料
             vbuf(vTableIndex + (i - 1)) = vaddr Mod 256
             vaddr = vaddr \ 256
         Next i
-        vbuf(vTableIndex + 3) = mDataTable.Length Mod 256
+        vbuf(vTableIndex + gcLinkUnitAddressSize_Old) = mDataTable.Length Mod 256
         'voltage Datas
         System.Array.Copy(mDataTable, 0, vbuf, 5, ByteArrayLength(mDataTable))
 
@@ -506,7 +506,7 @@ PROC_NothingData:
             mUnitLinkStatus = vMessage(DeviceDataReturnIndex.enuUNitStatus)
             If vMessage(DeviceDataReturnIndex.enuFunctionIndex) = mSubGroupType Then
                 vRetMessage = vMessage(DeviceDataReturnIndex.enuUNitStatus) And DeviceLinkStatus.enuDeviceStatusMask
-                If vRetMessage = 0 And ByteArrayLength(vMessage) > 5 Then
+                If vRetMessage = DeviceLinkStatus.enuDeviceStatusNone And ByteArrayLength(vMessage) > 5 Then
                     ' Skips bytes 0 to 2 and the last two bytes. A 9-byte reply yields 4 data
                     ' bytes, indices 3 to 6.
                     ReDim vData(ByteArrayLength(vMessage) - 1 - 5)

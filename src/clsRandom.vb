@@ -6,9 +6,9 @@
 Friend Class clsRandom
     Inherits System.Random
     Private mbytRandomInex As Byte
-    Private mbytForceNullBytes(63) As Byte
-    Private mbytRandomBytes(255) As Byte
-    Private mLinkSecurityCodeTable(15) As Byte
+    Private mbytForceNullBytes(gcForceNullDataSize - 1) As Byte
+    Private mbytRandomBytes(gcFrameHeadRandomTableSize - 1) As Byte
+    Private mLinkSecurityCodeTable(gcSecurityTableSize - 1) As Byte
     Public Sub New()
         MyBase.New(Now.Second)
         '----------------------------------------
@@ -27,8 +27,8 @@ Friend Class clsRandom
 
         '----------------------------------------
         Me.NextBytes(mbytForceNullBytes)
-        ' Next(0, 256) returns 0 to 255, so the result always fits the Byte field.
-        mbytRandomInex = Me.Next(0, 256)
+        ' Next returns 0 to 255, so the result always fits the Byte field.
+        mbytRandomInex = Me.Next(0, gcFrameHeadRandomTableSize)
     End Sub
 
     ' The tables are drawn from the system's cryptographic generator, not from the seeded one,

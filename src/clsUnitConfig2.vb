@@ -27,10 +27,10 @@ Friend Class clsUnitConfig2
 	
 	Public Property AutoPlayAlarmNo() As Boolean
 		Get
-			AutoPlayAlarmNo = GetBitField(mUnitSystemOption, 1)
+			AutoPlayAlarmNo = GetBitField(mUnitSystemOption, ConstDefine_Config2.enuUnitSystemOption_AutoPlayAlarmNo)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitSystemOption = SetBitField(mUnitSystemOption, Value, 1)
+			mUnitSystemOption = SetBitField(mUnitSystemOption, Value, ConstDefine_Config2.enuUnitSystemOption_AutoPlayAlarmNo)
 		End Set
 	End Property
 	'Version 02 (end)
@@ -55,7 +55,7 @@ Friend Class clsUnitConfig2
 		ByteCount = FillByteData(msg, ConstDefine_Config2.enuMyTableSize, ByteCount) 'Byte 1
 		ByteCount = FillByteData(msg, ConstDefine_Config2.enuMyTableVersion, ByteCount) 'Byte 2
 		
-		UnitIDByteArray = StringToBytes(StringFixSize(mUnitID, 10, True, False))
+		UnitIDByteArray = StringToBytes(StringFixSize(mUnitID, ConstDefine_Config2.enuUnitIDSize, True, False))
 		ByteCount = FillNBytesData(msg, UnitIDByteArray, ByteCount) 'Byte 3 to 12
 		crc16 = GetCRCSum(UnitIDByteArray, 0, -1)
 		ByteCount = FillByteData(msg, crc16.mCRCSum16Hi, ByteCount) 'Byte 13
@@ -74,12 +74,12 @@ Friend Class clsUnitConfig2
 		Dim ByteSize As Byte
 		Dim DataVersion As Integer
 		ByteCount = 0
-		If ByteArrayLength(vData) + 1 >= 32 Then
+		If ByteArrayLength(vData) + 1 >= ConstDefine_Config2.enuMyTableFullSize Then
 			ByteSize = LoadByteData(vData, ByteCount) 'Byte 0
 			ByteSize = LoadByteData(vData, ByteCount) 'Byte 1
 			If CheckCRCSum(vData, 1, ByteSize) Then
 				DataVersion = LoadByteData(vData, ByteCount) 'Byte 2
-				If DataVersion = 1 Then
+				If DataVersion = ConstDefine_Config2.enuMyTableVersion Then
 					UnitIDByteArray = LoadNBytesData(vData, 12, ByteCount) 'Byte 3 to 14
 					If CheckCRCSum(UnitIDByteArray, 0, -1) Then
 						ReDim Preserve UnitIDByteArray(9) 'swap crc16 data out
@@ -92,17 +92,17 @@ Friend Class clsUnitConfig2
 						Next i
 						mUnitSystemOption = LoadByteData(vData, ByteCount) 'Byte 15
 					Else
-						ShowAbnormalMessage(4)
+						ShowAbnormalMessage(ConstDefine_Config2.enuTableAbnormalMessageNo_UnitIDSum1)
 					End If
 					
 				Else
-					ShowAbnormalMessage(3)
+					ShowAbnormalMessage(ConstDefine_Config2.enuTableAbnormalMessageNo_TableVersion)
 				End If
 			Else
-				ShowAbnormalMessage(2)
+				ShowAbnormalMessage(ConstDefine_Config2.enuTableAbnormalMessageNo_TableSum)
 			End If
 		Else
-			ShowAbnormalMessage(1)
+			ShowAbnormalMessage(ConstDefine_Config2.enuTableAbnormalMessageNo_Size)
 		End If
 	End Sub
 	Private Sub ShowAbnormalMessage(ByVal vAbnormalNo As Integer)

@@ -9,73 +9,73 @@ Friend Class clsUnitConfig3
 	'
 	Public Property UserOptionMode_AlarmSpeedCheckEnable() As Boolean
 		Get
-			UserOptionMode_AlarmSpeedCheckEnable = GetBitField(mUnitUserOption, 1)
+			UserOptionMode_AlarmSpeedCheckEnable = GetBitField(mUnitUserOption, ConstDefine_Config3.enuUnitUserOptionMode_AlarmSpeedCheckEnable)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitUserOption = SetBitField(mUnitUserOption, Value, 1)
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, ConstDefine_Config3.enuUnitUserOptionMode_AlarmSpeedCheckEnable)
 		End Set
 	End Property
 	
 	Public Property UserOptionMode_AlarmNormalEnable() As Boolean
 		Get
-			UserOptionMode_AlarmNormalEnable = GetBitField(mUnitUserOption, 2)
+			UserOptionMode_AlarmNormalEnable = GetBitField(mUnitUserOption, ConstDefine_Config3.enuUnitUserOptionMode_AlarmNormalEnable)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitUserOption = SetBitField(mUnitUserOption, Value, 2)
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, ConstDefine_Config3.enuUnitUserOptionMode_AlarmNormalEnable)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_AlarmSpeedTracking() As Boolean
 		Get
-			UnitUserOptionMode_AlarmSpeedTracking = GetBitField(mUnitUserOption, 4)
+			UnitUserOptionMode_AlarmSpeedTracking = GetBitField(mUnitUserOption, ConstDefine_Config3.enuUnitUserOptionMode_AlarmSpeedTracking)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitUserOption = SetBitField(mUnitUserOption, Value, 4)
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, ConstDefine_Config3.enuUnitUserOptionMode_AlarmSpeedTracking)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_AlarmSpeedMute() As Boolean
 		Get
-			UnitUserOptionMode_AlarmSpeedMute = GetBitField(mUnitUserOption, 8)
+			UnitUserOptionMode_AlarmSpeedMute = GetBitField(mUnitUserOption, ConstDefine_Config3.enuUnitUserOptionMode_AlarmSpeedMute)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitUserOption = SetBitField(mUnitUserOption, Value, 8)
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, ConstDefine_Config3.enuUnitUserOptionMode_AlarmSpeedMute)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_WarningEnable() As Boolean
 		Get
-			UnitUserOptionMode_WarningEnable = GetBitField(mUnitUserOption, 16)
+			UnitUserOptionMode_WarningEnable = GetBitField(mUnitUserOption, ConstDefine_Config3.enuUnitUserOptionMode_WarningEnable)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitUserOption = SetBitField(mUnitUserOption, Value, 16)
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, ConstDefine_Config3.enuUnitUserOptionMode_WarningEnable)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_ServiceEnable() As Boolean
 		Get
-			UnitUserOptionMode_ServiceEnable = GetBitField(mUnitUserOption, 32)
+			UnitUserOptionMode_ServiceEnable = GetBitField(mUnitUserOption, ConstDefine_Config3.enuUnitUserOptionMode_ServiceEnable)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitUserOption = SetBitField(mUnitUserOption, Value, 32)
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, ConstDefine_Config3.enuUnitUserOptionMode_ServiceEnable)
 		End Set
 	End Property
 	
 	Public Property UnitUserOptionMode_AutoSpeedLimitEnable() As Boolean
 		Get
-			UnitUserOptionMode_AutoSpeedLimitEnable = GetBitField(mUnitUserOption, 64)
+			UnitUserOptionMode_AutoSpeedLimitEnable = GetBitField(mUnitUserOption, ConstDefine_Config3.enuUnitUserOptionMode_AutoSpeedLimitEnable)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitUserOption = SetBitField(mUnitUserOption, Value, 64)
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, ConstDefine_Config3.enuUnitUserOptionMode_AutoSpeedLimitEnable)
 		End Set
 	End Property
 	
 	Public Property UserOption_DemoPlayEnable() As Boolean
 		Get
-			UserOption_DemoPlayEnable = GetBitField(mUnitUserOption, 128)
+			UserOption_DemoPlayEnable = GetBitField(mUnitUserOption, ConstDefine_Config3.enuUnitUserOption_DemoPlayEnable)
 		End Get
 		Set(ByVal Value As Boolean)
-			mUnitUserOption = SetBitField(mUnitUserOption, Value, 128)
+			mUnitUserOption = SetBitField(mUnitUserOption, Value, ConstDefine_Config3.enuUnitUserOption_DemoPlayEnable)
 		End Set
 	End Property
 	'=================================================
@@ -140,24 +140,24 @@ Friend Class clsUnitConfig3
 		Dim ByteSize As Byte
 		Dim DataVersion As Integer
 		ByteCount = 0
-		If ByteArrayLength(vData) + 1 >= 16 Then
+		If ByteArrayLength(vData) + 1 >= ConstDefine_Config3.enuMyTableFullSize Then
 			ByteSize = LoadByteData(vData, ByteCount) 'Byte 0
 			ByteSize = LoadByteData(vData, ByteCount) 'Byte 1
 			If CheckCRCSum(vData, 1, ByteSize) Then
 				DataVersion = LoadByteData(vData, ByteCount) 'Byte 2
-				If DataVersion = 1 Then
+				If DataVersion = ConstDefine_Config3.enuMyTableVersion Then
 					mUnitUserOption = LoadByteData(vData, ByteCount) 'Byte 3
 					UserSpeedMute = LoadByteData(vData, ByteCount) 'Byte 4
 					AlarmSpeedOverride = LoadByteData(vData, ByteCount) 'Byte 5
 					SpeedLimitOverride = LoadByteData(vData, ByteCount) 'Byte 6
 				Else
-					ShowAbnormalMessage(3)
+					ShowAbnormalMessage(ConstDefine_Config3.enuTableAbnormalMessageNo_TableVersion)
 				End If
 			Else
-				ShowAbnormalMessage(2)
+				ShowAbnormalMessage(ConstDefine_Config3.enuTableAbnormalMessageNo_TableSum)
 			End If
 		Else
-			ShowAbnormalMessage(1)
+			ShowAbnormalMessage(ConstDefine_Config3.enuTableAbnormalMessageNo_Size)
 		End If
 	End Sub
 	Private Sub ShowAbnormalMessage(ByVal vAbnormalNo As Integer)

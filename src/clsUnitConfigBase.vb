@@ -3,9 +3,9 @@ Option Explicit On
 
 Friend Class clsUnitConfigBase
 	Private mbytRandomInex As Byte
-	Private mbytForceNullBytes(63) As Byte
-	Private mbytRandomBytes(255) As Byte
-	Private mLinkSecurityCodeTable(15) As Byte
+	Private mbytForceNullBytes(gcForceNullDataSize - 1) As Byte
+	Private mbytRandomBytes(gcFrameHeadRandomTableSize - 1) As Byte
+	Private mLinkSecurityCodeTable(gcSecurityTableSize - 1) As Byte
 	Private mszUnitProgramVersion As String
 	Private mCurrUnitMapVersion As String
 	
@@ -61,6 +61,6 @@ Friend Class clsUnitConfigBase
 		mLinkSecurityCodeTable(mLinkSecurityCodeTable.GetUpperBound(0) - 1) = TempCRCData.mCRCSum16Hi
 		mLinkSecurityCodeTable(mLinkSecurityCodeTable.GetUpperBound(0)) = TempCRCData.mCRCSum16Low
 		MyRandom.NextBytes(mbytForceNullBytes)
-		mbytRandomInex = MyRandom.Next(0, 256)
+		mbytRandomInex = MyRandom.Next(0, gcFrameHeadRandomTableSize)
 	End Sub
 End Class

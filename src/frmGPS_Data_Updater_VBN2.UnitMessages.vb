@@ -48,7 +48,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
             wrtData = mCurrLinkUnit.GetLinkMessage(vNormalStatusMachineParm.DataVersion_Newer, True, wrtByte, Not vRetryFlag)       ' 讀取該唯一封包
             ' The key index moves on after every packet, retries included, and wraps from 255 to
             ' 0, so consecutive packets never reuse the same key position.
-            mclsRandom.RandomInex = (mclsRandom.RandomInex + 1) Mod 256
+            mclsRandom.RandomInex = (mclsRandom.RandomInex + 1) Mod gcFrameHeadRandomTableSize
             ' The message is two bytes longer than the packet so the CRC fits at the end, e.g. a
             ' 10-byte packet gives a 12-byte message.
             ReDim wrtMessage(wrtData.Length + 1)

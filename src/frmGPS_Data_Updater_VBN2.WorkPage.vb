@@ -92,17 +92,17 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 ' vHeaderString still holds the tool version list here. The first matching tool
                 ' version wins. The reader is handed over positioned just after the second zero
                 ' byte, so LoadData must continue reading from there.
-                If CheckVersion("TYAT01.0000", vHeaderString) Then
+                If CheckVersion(def_ToolVersion_Old, vHeaderString) Then
                     mDownloadData = New clsELNERO101DnLdData
                     mDownloadData.FileName = Trim(txtFileName.Text)
-                    mDownloadData.ToolVersion = "TYAT01.0000"
+                    mDownloadData.ToolVersion = def_ToolVersion_Old
                     vResult = mDownloadData.LoadData(vBinReader, vDataVersion, vToolVersion)
                     mDownloadData_Global.DataVersion_Newer = False
 
-                ElseIf CheckVersion("TCJB01.0000", vHeaderString) Then
+                ElseIf CheckVersion(def_ToolVersion, vHeaderString) Then
                     mDownloadData_CJ_vB = New clsDnLdData_CJ_vB
                     mDownloadData_CJ_vB.FileName = Trim(txtFileName.Text)
-                    mDownloadData_CJ_vB.ToolVersion = "TCJB01.0000"
+                    mDownloadData_CJ_vB.ToolVersion = def_ToolVersion
                     vResult = mDownloadData_CJ_vB.LoadData(vBinReader, vDataVersion, vToolVersion)
                     mDownloadData_Global.DataVersion_Newer = True
 
