@@ -288,9 +288,9 @@ Friend Class clsDnLdData_CJ_vB
             ' Only these two messages get user text. Any other exception, such as end of
             ' stream, leaves ErrorMessage unchanged.
             If mExceptionObj.Message = "Tool Version" Then
-                mErrorMessage = "   異常狀況 : 本連線程式版本與資料檔不符!!" & vbCrLf & "   依下列說明處置" & vbCrLf & "    a. 請輸入正確版本檔案." & vbCrLf & "    b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbCrLf & "    c. 向經銷商索取正確之資料檔." & vbCrLf & "    d. 上本公司網站下載正確之資料檔."
+                mErrorMessage = gcsz_Message_LoadData_Error_IncorrectToolVersion
             ElseIf mExceptionObj.Message = "AbnormalFileData" Then
-                mErrorMessage = "   異常狀況 : 資料檔內容異常!!" & vbCrLf & "   依下列說明處置" & vbCrLf & "    a. 請輸入正確版本檔案." & vbCrLf & "    b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbCrLf & "    c. 向經銷商索取正確之資料檔." & vbCrLf & "    d. 上本公司網站下載正確之資料檔."
+                mErrorMessage = gcsz_Message_LoadData_Error_AbnormalFileData
             End If
 
             ' Rethrown as a plain Exception that carries only the message text, so callers can

@@ -278,20 +278,10 @@ Friend Class clsELNERO101DnLdData
             ' Only these two messages set ErrorMessage. Any other failure, such as the stream
             ' ending early, leaves it as it was.
             If expError.Message = "Tool Version" Then
-                mErrorMessage = "   " & "異常狀況 : 本連線程式版本與資料檔不符!!" & vbCrLf & _
-                "   " & "依下列說明處置" & vbCrLf & _
-                "    " & "a. 請輸入正確版本檔案." & vbCrLf & _
-                "    " & "b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbCrLf & _
-                "    " & "c. 向經銷商索取正確之資料檔." & vbCrLf & _
-                "    " & "d. 上本公司網站下載正確之資料檔."
+                mErrorMessage = gcsz_Message_LoadData_Error_IncorrectToolVersion
                 
             ElseIf expError.Message = "AbnormalFileData" Then
-                mErrorMessage = "   " & "異常狀況 : 資料檔內容異常!!" & vbCrLf & _
-                "   " & "依下列說明處置" & vbCrLf & _
-                "    " & "a. 請輸入正確版本檔案." & vbCrLf & _
-                "    " & "b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbCrLf & _
-                "    " & "c. 向經銷商索取正確之資料檔." & vbCrLf & _
-                "    " & "d. 上本公司網站下載正確之資料檔."
+                mErrorMessage = gcsz_Message_LoadData_Error_AbnormalFileData
                 
             End If
             ' A new Exception carries only the message text, so callers must test the text. The

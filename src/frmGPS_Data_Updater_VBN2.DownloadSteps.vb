@@ -32,7 +32,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 Else
                     ' A timer event while AutoRunning is False is treated as a program fault, not
                     ' a unit fault.
-                    Call ShowDownLoadMessage_Abnormal("程式運作異常<01>")
+                    Call ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_NullAutoTime)
                     Call SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                 End If
 
@@ -50,11 +50,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 ' This branch is taken only when GetUpperBound threw, which leaves the index at
                 ' -1.
                 If vHasError = True And vGPSResultLastIndex < 0 Then
-                    Call ShowDownLoadMessage_Abnormal("   異常狀況 : 無法切換GPS連結模式!!" & vbCrLf & _
-                                                      "   依下列說明處置" & vbCrLf & _
-                                                      "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                      "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                      "    c. 使用<開始傳送>按鍵重新執行資料更新.")
+                    Call ShowDownLoadMessage_Abnormal(gcsz_Message_LinkToDevice_Error_Message)
                     Call SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                     Exit Sub
                 End If
@@ -62,7 +58,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 ' The first field is compared in upper case, so "asack" or "AsAck" is accepted as
                 ' well.
                 If UCase(vGPSResult(0)) = "ASACK" Then
-                    Call ShowDownLoadMessage_Normal("切換GPS連結模式完成.")
+                    Call ShowDownLoadMessage_Normal(gcsz_Message_LinkToDevice_OK)
                     ' A second field holds the unit ID. The stored copy is trimmed and the
                     ' displayed one is not. Without it, "????????" is shown and AttachIDName stays
                     ' Nothing.
@@ -71,10 +67,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                             stm_udtNmlStsMachineParm.AttachIDName = Trim(vGPSResult(1))
                             Call ShowDownloadInformation(vGPSResult(1), enuUnitInformation.UnitIDCode)
                         Else
-                            Call ShowDownloadInformation("????????", enuUnitInformation.UnitIDCode)
+                            Call ShowDownloadInformation(gcsz_UnitID_UnKnow, enuUnitInformation.UnitIDCode)
                         End If
                     Else
-                        Call ShowDownloadInformation("????????", enuUnitInformation.UnitIDCode)
+                        Call ShowDownloadInformation(gcsz_UnitID_UnKnow, enuUnitInformation.UnitIDCode)
                     End If
                     ' Called on every acknowledged link, before the next state is chosen.
                     Call CritialLock(True)
@@ -87,21 +83,13 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     End If
                 Else
                     ' Note the normal machine will not find this unless some data bytes are received
-                    Call ShowDownLoadMessage_Abnormal("   異常狀況 : 無法切換GPS連結模式!!" & vbCrLf & _
-                                                      "   依下列說明處置" & vbCrLf & _
-                                                      "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                      "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                      "    c. 使用<開始傳送>按鍵重新執行資料更新.")
+                    Call ShowDownLoadMessage_Abnormal(gcsz_Message_LinkToDevice_Error_Message)
                     Call SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                 End If
             ' The timeout uses the same recovery text as a rejected reply, and also leads to
             ' FaileNextState.
             Case envWorkingEvent.enuFrameTimeOut
-                Call Me.AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : 無法切換GPS連結模式!!" & vbCrLf & _
-                                                      "   依下列說明處置" & vbCrLf & _
-                                                      "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                      "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                      "    c. 使用<開始傳送>按鍵重新執行資料更新.")
+                Call Me.AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_LinkToDevice_Error_Message)
         End Select
     End Sub
 
@@ -116,11 +104,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 		' program version, security 1, map version, then flash erase.
 		stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_UpLoadLicenseDate
 		stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_AttachToDevice_Ext
-		stm_udtNmlStsMachineParm.PrepareMessage = "GPS連結設定(01)."
-		stm_udtNmlStsMachineParm.SuccessMessage = "GPS連結設定(01)完成."
-		stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS設定(01)!!" & vbCrLf & _
-		"   依下列說明處置" & vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & "    c. 使用<開始傳送>按鍵重新執行資料更新."
-		stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(GPS設定失敗)"
+		stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_AttachToDevice_Prepare
+		stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_AttachToDevice_OK
+		stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_AttachToDevice_Error_Message
+		stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_AttachToDevice_Error_Message
 		' Hello is passed only for this first step. The query steps that follow pass
 		' enuDeviceStatusNone, and from SetSecu_1 onward Security_1 is passed.
 		stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuLinkSts_Hello
@@ -157,11 +144,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 	Public Sub StateMachine_UpLoadUnitStats()
 		stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_UpLoadUnitProgVer
 		stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_UpLoadUnitStats
-		stm_udtNmlStsMachineParm.PrepareMessage = "GPS連結設定(04)."
-		stm_udtNmlStsMachineParm.SuccessMessage = "GPS連結設定(04)完成."
-		stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS設定(04)!!" & vbCrLf & _
-		"   依下列說明處置" & vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & "    c. 使用<開始傳送>按鍵重新執行資料更新."
-		stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(GPS設定失敗)"
+		stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_UpLoadUnitStats_Prepare
+		stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_UpLoadUnitStats_OK
+		stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_UpLoadUnitStats_Error_Message
+		stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_UpLoadUnitStats_Error_Message
 		stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuDeviceStatusNone
 		stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1Status
 		Call StatsMachine_DownloadNormal(stm_udtNmlStsMachineParm)
@@ -170,11 +156,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 	Public Sub StateMachine_UpLoadUnitProgVer()
 		stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_SetSecu_1
 		stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_UpLoadUnitProgVer
-		stm_udtNmlStsMachineParm.PrepareMessage = "GPS連結設定(05)."
-		stm_udtNmlStsMachineParm.SuccessMessage = "GPS連結設定(05)完成."
-		stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS設定(05)!!" & vbCrLf & _
-		"   依下列說明處置" & vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & "    c. 使用<開始傳送>按鍵重新執行資料更新."
-		stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(GPS設定失敗)"
+		stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_UpLoadUnitProgVer_Prepare
+		stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_UpLoadUnitProgVer_OK
+		stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_UpLoadUnitProgVer_Error_Message
+		stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_UpLoadUnitProgVer_Error_Message
 		stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuDeviceStatusNone
 		stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1QPGMVersion
 		Call StatsMachine_DownloadNormal(stm_udtNmlStsMachineParm)
@@ -187,11 +172,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 	Public Sub StateMachine_SetSecu_1()
 		stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_UpLoadUnitMapVersion
 		stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_SetSecu_1
-		stm_udtNmlStsMachineParm.PrepareMessage = "GPS連結設定(06)."
-		stm_udtNmlStsMachineParm.SuccessMessage = "GPS連結設定(06)完成."
-		stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS設定(06)!!" & vbCrLf & _
-		"   依下列說明處置" & vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & "    c. 使用<開始傳送>按鍵重新執行資料更新."
-		stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(GPS設定失敗)"
+		stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_SetSecu_1_Prepare
+		stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_SetSecu_1_OK
+		stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_SetSecu_1_Error_Message
+		stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_SetSecu_1_Error_Message
 		stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuLinkSts_Security_1
 		stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1SSecurity1
 		Call StatsMachine_DownloadNormal(stm_udtNmlStsMachineParm)
@@ -200,11 +184,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 	Public Sub StateMachine_UpLoadUnitMapVersion()
 		stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_EraseFlash
 		stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_UpLoadUnitMapVersion
-		stm_udtNmlStsMachineParm.PrepareMessage = "GPS連結設定(07)."
-		stm_udtNmlStsMachineParm.SuccessMessage = "GPS連結設定(07)完成."
-		stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS設定(07)!!" & vbCrLf & _
-		"   依下列說明處置" & vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & "    c. 使用<開始傳送>按鍵重新執行資料更新."
-		stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(GPS設定失敗)"
+		stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_UpLoadUnitMapVersion_Prepare
+		stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_UpLoadUnitMapVersion_OK
+		stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_UpLoadUnitMapVersion_Error_Message
+		stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_UpLoadUnitMapVersion_Error_Message
 		stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuLinkSts_Security_1
 		stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1QMAPVersion
 		Call StatsMachine_DownloadNormal(stm_udtNmlStsMachineParm)
@@ -217,10 +200,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 	Public Sub StateMachine_EraseFlash()
 		stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_PrepareFlashDataBlocks
 		stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_EraseFlash
-		stm_udtNmlStsMachineParm.PrepareMessage = "GPS資料清除中,約需8 ~ 40秒左右, 請稍候."
-		stm_udtNmlStsMachineParm.SuccessMessage = "GPS資料清除完成."
-		stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : GPS資料清除失敗!!" & vbCrLf & "   注意 : 若不重新執行資料更新, GPS可能無法使用, 請依下列說明處置" & vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & "    c. 使用<開始傳送>按鍵重新執行資料更新."
-		stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(GPS資料清除失敗)"
+		stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_EraseFlash_Prepare
+		stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_EraseFlash_OK
+		stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_EraseFlash_Error_Message
+		stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_EraseFlash_Error_Message
 		stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuLinkSts_Security_1
 		stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1EraseFlash
 		Call StatsMachine_DownloadNormal(stm_udtNmlStsMachineParm)
@@ -235,15 +218,15 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Select Case venvWorkingEvent
             Case envWorkingEvent.enuAutoRunningTimer
                 If AutoRunning = True Then
-                    Call ShowDownLoadMessage_Normal("GPS連結設定(09).")
+                    Call ShowDownLoadMessage_Normal(gcsz_Message_PrepareFlashDataBlocks_Prepare)
                     ' Must stay before SetToNewStatsMachine, since the next state reads blocks
                     ' through mDownloadData_Global.
                     Call mDownloadData_Global.FlashBlockIndexReset()
                     stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_DownloadFlashDataBlocks
                     Call SetToNewStatsMachine(stm_udtNmlStsMachineParm.SuccessNextState)
-                    Call ShowDownLoadMessage_Normal("資料傳送中, 請稍待.")
+                    Call ShowDownLoadMessage_Normal(gcsz_Message_DownloadFlashDataBlocks_Prepare)
                 Else
-                    Call ShowDownLoadMessage_Abnormal("程式運作異常<01>")
+                    Call ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_NullAutoTime)
                     Call SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                 End If
         End Select
@@ -256,14 +239,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     Public Sub StateMachine_DownloadFlashDataBlocks()
         stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_PrepareEEPParmBlocks
         stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_DownloadFlashDataBlocks
-        stm_udtNmlStsMachineParm.PrepareMessage = "資料傳送中, 請稍待."
-        stm_udtNmlStsMachineParm.SuccessMessage = "資料傳送完成."
-        stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS資料設定(10)!!" & vbCrLf & _
-        "    注意 : 若不重新執行資料更新, GPS可能無法使用, 請依下列說明處置" & vbCrLf & _
-        "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-        "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-        "    c. 使用<開始傳送>按鍵重新執行資料更新."
-        stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(資料設定失敗)"
+        stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_DownloadFlashDataBlocks_Prepare
+        stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_DownloadFlashDataBlocks_OK
+        stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_DownloadFlashDataBlocks_Error_Message
+        stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_DownloadFlashDataBlocks_Error_Message
         stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuLinkSts_Security_1
         stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeDDataSetDataFlash
         Call StatsMachine_DownloadDataBlocks(stm_udtNmlStsMachineParm, True)
@@ -278,7 +257,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Select Case venvWorkingEvent
             Case envWorkingEvent.enuAutoRunningTimer
                 If AutoRunning = True Then
-                    Call ShowDownLoadMessage_Normal("GPS連結設定(11).")
+                    Call ShowDownLoadMessage_Normal(gcsz_Message_PrepareEEPParmBlocks_Prepare)
                     ' The reset must come before NextEEPParameterBlock below, so the FCB route
                     ' takes the block at the reset index.
                     Call mDownloadData_Global.EEPParameterBlockIndexReset()
@@ -293,9 +272,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     Else
                         Call SetToNewStatsMachine(enuStateMachine.enuMachineState_DownLoadEEParmBlocks)
                     End If
-                    Call ShowDownLoadMessage_Normal("GPS連結設定(12).")
+                    Call ShowDownLoadMessage_Normal(gcsz_Message_DownLoadEEParmBlocks_Prepare)
                 Else
-                    Call ShowDownLoadMessage_Abnormal("程式運作異常<01>")
+                    Call ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_NullAutoTime)
                     Call SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                 End If
         End Select
@@ -309,14 +288,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     Public Sub StateMachine_DownLoad_New_FCBData()
         stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_CheckLicenseDates
         stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_DownLoadEEParmBlocks
-        stm_udtNmlStsMachineParm.PrepareMessage = "GPS連結設定(12)."
-        stm_udtNmlStsMachineParm.SuccessMessage = "GPS連結設定(12)完成."
-        stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS資料設定(12)!!" & vbCrLf & _
-        "    注意 : 若不重新執行資料更新, GPS可能無法使用, 請依下列說明處置" & vbCrLf & _
-        "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-        "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-        "    c. 使用<開始傳送>按鍵重新執行資料更新."
-        stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(資料設定失敗)"
+        stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_DownLoadEEParmBlocks_Prepare
+        stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_DownLoadEEParmBlocks_OK
+        stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_DownLoadEEParmBlocks_Error_Message
+        stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_DownLoadEEParmBlocks_Error_Message
         stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuLinkSts_Security_1
         stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeDDataSetDataFCB
         Call StatsMachine_DownloadNormal(stm_udtNmlStsMachineParm)
@@ -329,14 +304,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     Public Sub StateMachine_DownLoad_Old_EEParmBlocks()
         stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_CheckLicenseDates
         stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_DownLoadEEParmBlocks
-        stm_udtNmlStsMachineParm.PrepareMessage = "GPS連結設定(12)."
-        stm_udtNmlStsMachineParm.SuccessMessage = "GPS連結設定(12)完成."
-        stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS資料設定(12)!!" & vbCrLf & _
-        "    注意 : 若不重新執行資料更新, GPS可能無法使用, 請依下列說明處置" & vbCrLf & _
-        "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-        "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-        "    c. 使用<開始傳送>按鍵重新執行資料更新."
-        stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(資料設定失敗)"
+        stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_DownLoadEEParmBlocks_Prepare
+        stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_DownLoadEEParmBlocks_OK
+        stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_DownLoadEEParmBlocks_Error_Message
+        stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_DownLoadEEParmBlocks_Error_Message
         stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuLinkSts_Security_1
         stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeDDataSetDataEEP
         Call StatsMachine_DownloadDataBlocks(stm_udtNmlStsMachineParm, False)
@@ -378,15 +349,11 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     Public Sub StateMachine_SetSecu_2()
         stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_DownLoadLicenseDate
         stm_udtNmlStsMachineParm.DisplayMessageType = enuDownLoadStepType.DownLoadNo_SetSecu_2
-        stm_udtNmlStsMachineParm.PrepareMessage = "GPS連結設定(14)."
-        stm_udtNmlStsMachineParm.SuccessMessage = "GPS連結設定(14)完成."
+        stm_udtNmlStsMachineParm.PrepareMessage = gcsz_Message_SetSecu_2_Prepare
+        stm_udtNmlStsMachineParm.SuccessMessage = gcsz_Message_SetSecu_2_OK
 
-        stm_udtNmlStsMachineParm.FailMessage = "   異常狀況 : 無法完成GPS資料設定(14)!!" & vbCrLf & _
-        "    注意 : 若不重新執行資料更新, GPS可能無法使用, 請依下列說明處置" & vbCrLf & _
-        "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-        "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-        "    c. 使用<開始傳送>按鍵重新執行資料更新."
-        stm_udtNmlStsMachineParm.FailMessageBox = "異常狀況(資料設定失敗)"
+        stm_udtNmlStsMachineParm.FailMessage = gcsz_Message_SetSecu_2_Error_Message
+        stm_udtNmlStsMachineParm.FailMessageBox = gcsz_MsgBox_SetSecu_2_Error_Message
         stm_udtNmlStsMachineParm.CheckStatus = clsLinkUnit.DeviceLinkStatus.enuLinkSts_Security_0
         stm_udtNmlStsMachineParm.CurrSubGroupPattern = clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1SSecurity2
         Call StatsMachine_DownloadNormal(stm_udtNmlStsMachineParm)

@@ -48,14 +48,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                             ' and the scan always falls back to Ready. The reply branches below
                             ' test myComPortMax and go to FaileNextState instead.
                             If stm_AutoScanCommPortNo >= ComboComPort.Items.Count Then
-                                MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
-                                AttentionTimeOutMessage(enuStateMachine.enuMachineState_Ready, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                               "    請依下列說明處置" & vbCrLf & _
-                                                                                               "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                               "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                               "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                               "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                               "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                                MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
+                                AttentionTimeOutMessage(enuStateMachine.enuMachineState_Ready, gcsz_Message_AutoScan_Error_Message)
                                 '----------------------------------------------------------------------
                             End If
                         End If
@@ -94,7 +88,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     If (strDecodedString(1) <> "") Then
                                         ShowDownloadInformation(strDecodedString(1), enuUnitInformation.UnitIDCode)
                                     Else
-                                        ShowDownloadInformation("????????", enuUnitInformation.UnitIDCode)
+                                        ShowDownloadInformation(gcsz_UnitID_UnKnow, enuUnitInformation.UnitIDCode)
                                     End If
                                     ' DecoderUnitStatus is called twice on the same field. The
                                     ' True result is appended to the success message, and the
@@ -105,10 +99,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     If (strDecodedString(1) <> "") Then
                                         ShowDownloadInformation(strDecodedString(1), enuUnitInformation.UnitIDCode)
                                     Else
-                                        ShowDownloadInformation("????????", enuUnitInformation.UnitIDCode)
+                                        ShowDownloadInformation(gcsz_UnitID_UnKnow, enuUnitInformation.UnitIDCode)
                                     End If
                                 Else
-                                    ShowDownloadInformation("????????", enuUnitInformation.UnitIDCode)
+                                    ShowDownloadInformation(gcsz_UnitID_UnKnow, enuUnitInformation.UnitIDCode)
                                 End If
                                 '----------------------------------------------------------------------
                                 If (chkAutoLockEnable.CheckState = CheckState.Checked) Then
@@ -128,7 +122,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                 '----------------------------------------------------------------------
                                 ShowDownLoadMessage_OK("與GPS連線成功" & UnitStats)
                                 '----------------------------------------------------------------------
-                                MsgBox("與GPS連線成功", MsgBoxStyle.Information)
+                                MsgBox(gcsz_MsgBox_AutoScan_OK_Message, MsgBoxStyle.Information)
                                 '----------------------------------------------------------------------
                                 SetToNewStatsMachine(stm_udtNmlStsMachineParm.SuccessNextState)
                             Else
@@ -144,15 +138,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                         stm_AutoScanCommPortNo = stm_AutoLockCOMPort
                                         stm_AutoScanRetryCounter = 0
                                     Else
-                                        MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
+                                        MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
                                         '----------------------------------------------------------------------
-                                        AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                                        "    請依下列說明處置" & vbCrLf & _
-                                                                                                        "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                                        "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                                        "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                                        "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                                        "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                                        AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_AutoScan_Error_Message)
                                     End If
                                     '----------------------------------------------------------------------
                                 Else
@@ -163,14 +151,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     ' ComboComPort.Items.Count as in the timer and timeout
                                     ' branches.
                                     If stm_AutoScanCommPortNo >= myComPortMax Then
-                                        MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
-                                        AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                                            "    請依下列說明處置" & vbCrLf & _
-                                                                                                            "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                                            "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                                            "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                                            "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                                            "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                                        MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
+                                        AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_AutoScan_Error_Message)
                                     End If
                                     '----------------------------------------------------------------------
                                 End If
@@ -185,15 +167,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     stm_AutoScanCommPortNo = stm_AutoLockCOMPort
                                     stm_AutoScanRetryCounter = 0
                                 Else
-                                    MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
+                                    MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
                                     '----------------------------------------------------------------------
-                                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                                    "    請依下列說明處置" & vbCrLf & _
-                                                                                                    "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                                    "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                                    "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                                    "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                                    "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_AutoScan_Error_Message)
                                 End If
                                 '----------------------------------------------------------------------
                             Else
@@ -201,14 +177,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                 stm_AutoScanCommPortNo = AutoScanCommPortIncress(stm_AutoScanCommPortNo)
                                 stm_AutoScanRetryCounter = 0
                                 If stm_AutoScanCommPortNo >= myComPortMax Then
-                                    MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
-                                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                                    "    請依下列說明處置" & vbCrLf & _
-                                                                                                    "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                                    "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                                    "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                                    "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                                    "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                                    MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
+                                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_AutoScan_Error_Message)
                                 End If
                                 '----------------------------------------------------------------------
                             End If
@@ -231,15 +201,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     stm_AutoScanCommPortNo = stm_AutoLockCOMPort
                                     stm_AutoScanRetryCounter = 0
                                 Else
-                                    MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
+                                    MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
                                     '----------------------------------------------------------------------
-                                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                                    "    請依下列說明處置" & vbCrLf & _
-                                                                                                    "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                                    "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                                    "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                                    "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                                    "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_AutoScan_Error_Message)
                                 End If
                                 '----------------------------------------------------------------------
                             Else
@@ -247,14 +211,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                 stm_AutoScanCommPortNo = AutoScanCommPortIncress(stm_AutoScanCommPortNo)
                                 stm_AutoScanRetryCounter = 0
                                 If stm_AutoScanCommPortNo >= myComPortMax Then
-                                    MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
-                                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                                    "    請依下列說明處置" & vbCrLf & _
-                                                                                                    "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                                    "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                                    "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                                    "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                                    "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                                    MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
+                                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_AutoScan_Error_Message)
                                 End If
                                 '----------------------------------------------------------------------
                             End If
@@ -279,15 +237,9 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                             stm_AutoScanCommPortNo = stm_AutoLockCOMPort
                             stm_AutoScanRetryCounter = 0
                         Else
-                            MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
+                            MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
                             '----------------------------------------------------------------------
-                            AttentionTimeOutMessage(enuStateMachine.enuMachineState_Ready, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                           "    請依下列說明處置" & vbCrLf & _
-                                                                                           "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                           "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                           "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                           "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                           "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                            AttentionTimeOutMessage(enuStateMachine.enuMachineState_Ready, gcsz_Message_AutoScan_Error_Message)
                         End If
                         '----------------------------------------------------------------------
                     Else
@@ -297,14 +249,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                         ' As in the timer branch, this timeout path tests ComboComPort.Items.Count
                         ' and falls back to Ready, not to FaileNextState.
                         If stm_AutoScanCommPortNo >= ComboComPort.Items.Count Then
-                            MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
-                            AttentionTimeOutMessage(enuStateMachine.enuMachineState_Ready, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                           "    請依下列說明處置" & vbCrLf & _
-                                                                                           "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                           "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                           "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                           "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                           "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                            MsgBox(gcsz_MsgBox_AutoScan_Error_Message, MsgBoxStyle.Exclamation)
+                            AttentionTimeOutMessage(enuStateMachine.enuMachineState_Ready, gcsz_Message_AutoScan_Error_Message)
                         End If
                         '----------------------------------------------------------------------
                     End If
@@ -350,25 +296,25 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                             m_ComPort.CommuStats = m_ComPort.NewCommStats(clsComm_SerPort.enuCommuStats.enuComm_Close, COMPortName, True, True, False)
                             If (HelloToDevice(False, True, True) = False) Then
                                 '----------------------------------------------------------------------
-                                ShowDownLoadMessage_Abnormal("異常狀況(傳送失敗)")
+                                ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_SendFaile)
                                 SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                             Else
-                                ShowDownLoadMessage_Normal("GPS連線中.")
-                                ShowWorkingMessage("異常狀況(傳送失敗)", False, vbCrLf)
+                                ShowDownLoadMessage_Normal(gcsz_Message_HelloToDevice_Prepare)
+                                ShowWorkingMessage(gcsz_Message_Error_OperProgram_SendFaile, False, vbCrLf)
                                 '----------------------------------------------------------------------
                             End If
                         Else
                             If (HelloToDevice(False, True, False) = False) Then
-                                ShowDownLoadMessage_Abnormal("異常狀況(傳送失敗)")
+                                ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_SendFaile)
                                 SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                             Else
-                                ShowDownLoadMessage_Normal("GPS連線中.")
+                                ShowDownLoadMessage_Normal(gcsz_Message_HelloToDevice_Prepare)
                             End If
                         End If
                         '----------------------------------------------------------------------
                     Else
                         '----------------------------------------------------------------------
-                        ShowDownLoadMessage_Abnormal("程式運作異常<01>")
+                        ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_NullAutoTime)
                         ' A timer tick while AutoRunning is False is treated as an internal error
                         ' (<01>) and fails the state. The scan state ignores the same case.
                         SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
@@ -397,7 +343,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     If (strDecodedString(1) <> "") Then
                                         ShowDownloadInformation(strDecodedString(1), enuUnitInformation.UnitIDCode)
                                     Else
-                                        ShowDownloadInformation("????????", enuUnitInformation.UnitIDCode)
+                                        ShowDownloadInformation(gcsz_UnitID_UnKnow, enuUnitInformation.UnitIDCode)
                                     End If
                                     UnitStats = DecoderUnitStatus(strDecodedString(2), True)
                                     ShowDownloadInformation(DecoderUnitStatus(strDecodedString(2), False), enuUnitInformation.UnitStatus)
@@ -405,10 +351,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     If (strDecodedString(1) <> "") Then
                                         ShowDownloadInformation(strDecodedString(1), enuUnitInformation.UnitIDCode)
                                     Else
-                                        ShowDownloadInformation("????????", enuUnitInformation.UnitIDCode)
+                                        ShowDownloadInformation(gcsz_UnitID_UnKnow, enuUnitInformation.UnitIDCode)
                                     End If
                                 Else
-                                    ShowDownloadInformation("????????", enuUnitInformation.UnitIDCode)
+                                    ShowDownloadInformation(gcsz_UnitID_UnKnow, enuUnitInformation.UnitIDCode)
                                 End If
                                 '----------------------------------------------------------------------
                                 If stm_udtNmlStsMachineParm.SuccessNextState = enuStateMachine.enuMachineState_Ready Then
@@ -417,7 +363,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     ' user closes it.
                                     ShowDownLoadMessage_OK("GPS連線成功" & UnitStats)
                                     '----------------------------------------------------------------------
-                                    MsgBox("GPS連線成功", MsgBoxStyle.Information)
+                                    MsgBox(gcsz_MsgBox_HelloToDevice_OK_Message, MsgBoxStyle.Information)
                                     '----------------------------------------------------------------------
                                     SetToNewStatsMachine(stm_udtNmlStsMachineParm.SuccessNextState)
                                     '----------------------------------------------------------------------
@@ -427,7 +373,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     ' or LoadData shows the ID and status but leaves the state
                                     ' unchanged here.
                                     ShowDownLoadMessage_Normal("GPS連線成功" & UnitStats)
-                                    ShowDownLoadMessage_Normal("資料準備中,大約需要10秒, 請稍候.")
+                                    ShowDownLoadMessage_Normal(gcsz_Message_LoadData_Prepare)
                                     '----------------------------------------------------------------------
                                     SetToNewStatsMachine(stm_udtNmlStsMachineParm.SuccessNextState)
                                     '----------------------------------------------------------------------
@@ -435,11 +381,11 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                             Else
                                 ' A reply that is not ASACK fails at once, without the port retry
                                 ' that the scan uses.
-                                ShowDownLoadMessage_Abnormal("異常狀況(GPS沒有回應)")
+                                ShowDownLoadMessage_Abnormal(gcsz_MsgBox_HelloToDevice_Error_Message)
                                 SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                             End If
                         Else
-                            ShowDownLoadMessage_Abnormal("異常狀況(GPS沒有回應)")
+                            ShowDownLoadMessage_Abnormal(gcsz_MsgBox_HelloToDevice_Error_Message)
                             SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
 
                         End If
@@ -449,14 +395,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                         ' Three undecodable frames in a row end in FaileNextState. They are
                         ' counted in the same stm_AutoScanRetryCounter that the scan uses.
                         If (stm_AutoScanRetryCounter >= 3) Then
-                            MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Exclamation)
-                            AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : GPS沒有回應!!" & vbCrLf & _
-                                                                                            "    請依下列說明處置" & vbCrLf & _
-                                                                                            "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbCrLf & _
-                                                                                            "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbCrLf & _
-                                                                                            "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                                                            "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                                                            "    e. 使用<自動掃描>按鍵重新連結GPS.")
+                            MsgBox(gcsz_MsgBox_HelloToDevice_Error_Message, MsgBoxStyle.Exclamation)
+                            AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_NormalTimeout_Error_Message)
                         Else
                             ' Below three, the same index-minus-one call as in the scan is made,
                             ' and the counter keeps its value.
@@ -468,7 +408,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 Case envWorkingEvent.enuFrameTimeOut
                     ' A frame timeout fails at once with a short text and no MsgBox. The scan's
                     ' timeout may try another port instead.
-                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "異常狀況(GPS沒有回應)")
+                    AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_MsgBox_HelloToDevice_Error_Message)
 
                     '--------------------------------------------------------------------------
             End Select
@@ -492,12 +432,12 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
         Select Case venvWorkingEvent
             Case envWorkingEvent.enuAutoRunningTimer
                 If (AutoRunning = True) Then
-                    ShowDownLoadMessage_Normal("資料準備中,大約需要10秒, 請稍候.")
+                    ShowDownLoadMessage_Normal(gcsz_Message_LoadData_Prepare)
                     If (LoadDataFromFile_APD() = True) Then
                         ' This is copied before the state changes, so the value is already in
                         ' stm_udtNmlStsMachineParm when LinkToDevice takes over.
                         stm_udtNmlStsMachineParm.DataVersion_Newer = mDownloadData_Global.DataVersion_Newer
-                        ShowDownLoadMessage_Normal("資料準備完成.")
+                        ShowDownLoadMessage_Normal(gcsz_Message_LoadData_OK)
                         ShowDownloadInformation(mDownloadData_Global.DataFileVersion, enuUnitInformation.MapFileVersion)
                         ' The state handlers in this file take their success path from
                         ' SuccessNextState, so it is set before the switch to LinkToDevice.
@@ -514,7 +454,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     End If
                 Else
                     '--------------------------------------------------------------------------
-                    ShowDownLoadMessage_Abnormal("程式運作異常<01>")
+                    ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_NullAutoTime)
                     SetToNewStatsMachine(stm_udtNmlStsMachineParm.FaileNextState)
                     '--------------------------------------------------------------------------
                 End If

@@ -396,10 +396,7 @@ ErrHand:
         If (mDownloadData_Global.CheckUnitProgramVersion(mUnitConfigBase.UnitProgramVersion) = True) Then
             ret = True
         Else
-            vNormalStatusMachineParm.FailMessage = "   異常狀況 : GPS程式版本不適用於本資料檔!!" & vbCrLf & _
-                                                   "   依下列說明處置" & vbCrLf & _
-                                                   "    a. 向經銷商索取正確版本之資料檔." & vbCrLf & _
-                                                   "    b. 下載與本GPS程式版本相容之更新資料檔案."
+            vNormalStatusMachineParm.FailMessage = gcsz_Message_UpLoadUnitProgVer_Error_VersionError
         End If
         UpLoadUnitProgramVersion = ret
     End Function
@@ -436,18 +433,10 @@ ErrHand:
             ' user must then confirm; Cancel sets FailMessage and returns False. Exceptions are
             ' swallowed and return False.
             If mduGlobalModule.CheckVersionNumber(mUnitConfigBase.UnitMapVersion, mDownloadData_Global.DataFileVersion) >= 0 Then
-                If MsgBox("資料檔案的版本不是較新的版本 !!" & vbCrLf & _
-                          " 若資料更新後GPS的警示訊息可能比現在不足," & vbCrLf & _
-                          " 您確定要資料更新嗎 ?", MsgBoxStyle.Exclamation Or MsgBoxStyle.OkCancel) = MsgBoxResult.Ok Then
+                If MsgBox(gcsz_MsgBox_UpLoadUnitMapVersion_Warnning_OldMapVersion, MsgBoxStyle.Exclamation Or MsgBoxStyle.OkCancel) = MsgBoxResult.Ok Then
                     ret = True
                 Else
-                    vNormalStatusMachineParm.FailMessage = "   經使用者取消資料更新(不是較新的版本號碼) !!" & vbCrLf & _
-                                                           "  若要重新更新, 請依下列說明處置" & vbCrLf & _
-                                                           "    a. 下載較新的版本的更新資料檔案." & vbCrLf & _
-                                                           "    b. 拔除連結線並等待5秒後,再重新插上連結線." & vbCrLf & _
-                                                           "    c. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbCrLf & _
-                                                           "    d. 使用<瀏覽>按鍵協助您選取較新的版本檔案." & vbCrLf & _
-                                                           "    e. 使用<開始傳送>按鍵重新執行資料更新."
+                    vNormalStatusMachineParm.FailMessage = gcsz_Message_UpLoadUnitMapVersion_Error_OldMapVersion
                 End If
             Else
                 ret = True

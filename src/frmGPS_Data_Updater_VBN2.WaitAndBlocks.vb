@@ -20,7 +20,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 		Select Case venvWorkingEvent
 			Case envWorkingEvent.enuAutoRunningTimer	'Add 06.01.2008
                 If AutoRunning Then
-                    ShowDownLoadMessage_Normal("GPS連結設定(16).")
+                    ShowDownLoadMessage_Normal(gcsz_Message_ResetDevice_Prepare)
                     If Not AutoSendMessageToUnit(stm_udtNmlStsMachineParm, clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1SRst, vByteArry, 0, 0, True, False) Then
                         ' A failed send closes the port and returns to Ready.
                         StatsMachine_ReturnToReady(True)
@@ -28,7 +28,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 End If
 			Case envWorkingEvent.enuFrameTrxEnd
 
-                ShowDownLoadMessage_Normal("GPS連結設定(16)完成.")
+                ShowDownLoadMessage_Normal(gcsz_Message_ResetDevice_OK)
                 stm_HelloOKFlag = False
                 stm_WaitDeviceTimer = gc_UnitDoWaitTimeSecs_UnitOK
                 ' The timer is stopped before the state changes so that no tick reaches DoWait
@@ -36,10 +36,10 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 ' value with gc_UnitDoWaitTimeSecs_Reset.
                 tmrOneSecTimer.Enabled = False
                 SetToNewStatsMachine(enuStateMachine.enuMachineState_DoWait)
-                ShowDownLoadMessage_Normal("GPS資料檢查中, 大約需要 10 - 15 秒, 請稍待.")
+                ShowDownLoadMessage_Normal(gcsz_Message_WaitDeviceOK_Prepare)
 
 			Case envWorkingEvent.enuFrameTimeOut
-				AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, "   異常狀況 : 無法完成GPS資料設定(16)!!" & VB.vbCrLf & "    請依下列說明處置" & VB.vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & VB.vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & VB.vbCrLf & "    c. 使用<開始傳送>按鍵重新執行資料更新.")
+				AttentionTimeOutMessage(stm_udtNmlStsMachineParm.FaileNextState, gcsz_Message_ResetDevice_Error_Message)
 		End Select
 	End Sub
 	''' <summary>
@@ -63,7 +63,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     m_ComPort.CommuStats = m_ComPort.NewCommStats(clsComm_SerPort.enuCommuStats.enuComm_Close, COMPortName, True, True, False)
                 Else
                     StatsMachine_ReturnToReady(True)
-                    ShowDownLoadMessage_Abnormal("程式運作異常<01>")
+                    ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_NullAutoTime)
                 End If
 
             Case envWorkingEvent.enuReceivedUnitMessage
@@ -87,7 +87,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     stm_AutoScanRetryCounter = 2
                     SetToNewStatsMachine(enuStateMachine.enuMachineState_WaitDeviceOK)
 
-                    ShowDownLoadMessage_Normal("GPS資料檢查中, 大約需要 10 - 15 秒, 請稍待.")
+                    ShowDownLoadMessage_Normal(gcsz_Message_WaitDeviceOK_Prepare)
                 End If
         End Select
 	End Sub
@@ -115,7 +115,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     tmrOneSecTimer.Enabled = True
                 Else
                     StatsMachine_ReturnToReady(True)
-                    ShowDownLoadMessage_Abnormal("程式運作異常<01>")
+                    ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_NullAutoTime)
                 End If
 
             Case envWorkingEvent.enuReceivedUnitMessage
@@ -155,8 +155,8 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                         Else
                             StatsMachine_ReturnToReady(False)
                             '錯誤信息5
-                            ShowDownLoadMessage_Abnormal("   異常狀況 : GPS照相記憶區異常!!" & VB.vbCrLf & "    請依下列說明處置" & VB.vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & VB.vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & VB.vbCrLf & "    c. 使用<自動掃描>按鍵重新連結GPS." & VB.vbCrLf & "    d. 重新連結成功時, 若顯示 <GPS紀錄報告: 正常>時, 則可正常使用." & VB.vbCrLf & "    e. 重新連結成功時, 若顯示 <GPS紀錄報告: 資料異常(照相資料記憶區)>時, 則須重新執行資料更新.")
-                            MsgBox("異常狀況(GPS照相記憶區異常)", MsgBoxStyle.Exclamation)
+                            ShowDownLoadMessage_Abnormal(gcsz_Message_WaitDeviceOK_Error_Flash)
+                            MsgBox(gcsz_MsgBox_WaitDeviceOK_Error_Flash, MsgBoxStyle.Exclamation)
                         End If
 
                     End If
@@ -190,7 +190,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                     If Not HelloToDevice(True, True, False) Then
                                         If stm_AutoScanRetryCounter < 0 Then
                                             StatsMachine_ReturnToReady(True)
-                                            ShowDownLoadMessage_Abnormal("異常狀況(傳送失敗)")
+                                            ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_SendFaile)
                                         Else
                                             stm_AutoScanRetryCounter -= 1
                                         End If
@@ -201,13 +201,13 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                         End Try
                     Else
                         StatsMachine_ReturnToReady(True)
-                        ShowDownLoadMessage_Abnormal("   異常狀況 : GPS沒有回應!!" & VB.vbCrLf & "    請依下列說明處置" & VB.vbCrLf & "    a. 拔除連結線並等待5秒後,再重新插上連結線." & VB.vbCrLf & "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & VB.vbCrLf & "    c. 使用<自動掃描>按鍵重新連結GPS." & VB.vbCrLf & "    d. 重新連結成功時, 若顯示 <GPS紀錄報告: 正常>時, 則可正常使用." & VB.vbCrLf & "    e. 重新連結成功時, 若顯示 <GPS紀錄報告: 資料異常(照相資料記憶區)>時, 則須重新執行資料更新.")
-                        MsgBox("異常狀況(GPS沒有回應)", MsgBoxStyle.Critical)
+                        ShowDownLoadMessage_Abnormal(gcsz_Message_WaitDeviceOK_Error_Message)
+                        MsgBox(gcsz_MsgBox_WaitDeviceOK_Error_Message, MsgBoxStyle.Critical)
                     End If
                 Else
                     StatsMachine_ReturnToReady(True)
-                    ShowDownLoadMessage_OK("資料傳送完成, 可將GPS置於車上使用, 祝您行車平安.")
-                    MsgBox("資料更新完成", MsgBoxStyle.Information)
+                    ShowDownLoadMessage_OK(gcsz_Message_DownLoadFinish_Message)
+                    MsgBox(gcsz_MsgBox_DownLoadFinish_Message, MsgBoxStyle.Information)
                 End If
         End Select
     End Sub
@@ -262,7 +262,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                         StatsMachine_DownloadNormal = AutoSendMessageToUnit(vNormalStatusMachineParm, vNormalStatusMachineParm.CurrSubGroupPattern, vNormalStatusMachineParm.HostImageData, 0, 0, True, False)
                     End If
                     If Not StatsMachine_DownloadNormal Then
-                        ShowDownLoadMessage_Abnormal("異常狀況(傳送失敗)")
+                        ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_SendFaile)
                         SetToNewStatsMachine(vNormalStatusMachineParm.FaileNextState)
                     Else
                         ShowDownLoadMessage_Normal(vNormalStatusMachineParm.PrepareMessage)
@@ -329,14 +329,14 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     End If
                     Select Case vPrepareDownLoadResult
                         Case PrepareDownLoadUnitSts.enuPrepareDnLd_SendToUnitError
-                            ShowDownLoadMessage_Abnormal("程式運作異常<02>")
+                            ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_PrepareFlashOrEEPToDevice)
                             SetToNewStatsMachine(vNormalStatusMachineParm.FaileNextState)
                         Case PrepareDownLoadUnitSts.enuPrepareDnLd_Empty        'Download finished
                             ShowDownLoadMessage_Normal(vNormalStatusMachineParm.SuccessMessage)
                             SetToNewStatsMachine(vNormalStatusMachineParm.SuccessNextState)
                     End Select
                 Else
-                    ShowDownLoadMessage_Abnormal("程式運作異常<01>")
+                    ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_NullAutoTime)
                     SetToNewStatsMachine(vNormalStatusMachineParm.FaileNextState)
                 End If
 
@@ -361,7 +361,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     ' function returns True for those and for a finished download.
                     Select Case vPrepareDownLoadResult
                         Case PrepareDownLoadUnitSts.enuPrepareDnLd_SendToUnitError
-                            ShowDownLoadMessage_Abnormal("程式運作異常<02>")
+                            ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_PrepareFlashOrEEPToDevice)
                             SetToNewStatsMachine(vNormalStatusMachineParm.FaileNextState)
                         Case PrepareDownLoadUnitSts.enuPrepareDnLd_Empty        'Download finished
                             ShowDownLoadMessage_Normal(vNormalStatusMachineParm.SuccessMessage)
@@ -387,7 +387,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                         End If
                         Select Case vPrepareDownLoadResult
                             Case PrepareDownLoadUnitSts.enuPrepareDnLd_SendToUnitError
-                                ShowDownLoadMessage_Abnormal("程式運作異常<02>")
+                                ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_PrepareFlashOrEEPToDevice)
                                 SetToNewStatsMachine(vNormalStatusMachineParm.FaileNextState)
                             Case PrepareDownLoadUnitSts.enuPrepareDnLd_Empty        'Download finished
                                 ShowDownLoadMessage_Normal(vNormalStatusMachineParm.SuccessMessage)
@@ -413,7 +413,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                     End If
                     Select Case vPrepareDownLoadResult
                         Case PrepareDownLoadUnitSts.enuPrepareDnLd_SendToUnitError
-                            ShowDownLoadMessage_Abnormal("程式運作異常<02>")
+                            ShowDownLoadMessage_Abnormal(gcsz_Message_Error_OperProgram_PrepareFlashOrEEPToDevice)
                             SetToNewStatsMachine(vNormalStatusMachineParm.FaileNextState)
 
                         Case PrepareDownLoadUnitSts.enuPrepareDnLd_Empty        'Download finished
@@ -455,28 +455,28 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
             ' added only after the first entry, for example "序號異常,資料異常(照相資料記憶區)" when both of
             ' those flags are set.
             If vResultString <> Nothing Then vResultString &= ","
-            vResultString &= "序號異常"
+            vResultString &= gcsz_UnitStatus_Error_UID
 
         End If
         If (vStatsEnum And enuWorkingStats.enuError_Flash) <> 0 Then
             If vResultString <> Nothing Then vResultString &= ","
-            vResultString &= "資料異常(照相資料記憶區)"
+            vResultString &= gcsz_UnitStatus_Error_Flash
         End If
         If (vStatsEnum And CType(11, enuWorkingStats)) <> 0 Then
             If vResultString <> Nothing Then vResultString &= ","
-            vResultString &= "裝置異常(Device)"
+            vResultString &= gcsz_UnitStatus_Error_SYSUnit
         End If
 
         ' Add enuError_LicenseOver 2010.04.12
 
         If (vStatsEnum And enuWorkingStats.enuError_LicenseOver) <> 0 Then
             If vResultString <> Nothing Then vResultString &= ","
-            vResultString &= "資料下載授權期限到期"
+            vResultString &= gcsz_UnitStatus_Error_LicenseOver
         End If
 
         ' No flag set, for example "00", gives "正常".
         If vResultString = Nothing Then
-            vResultString = "正常"
+            vResultString = gcsz_UnitStatus_Normal
         End If
         If vMessageLeadRequest Then
             vResultString = " : GPS記錄資訊 = " & vResultString

@@ -143,39 +143,16 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 ' stay identical to these. Any other exception is a file that could not be opened
                 ' when no reader was made, else a content error, such as running out of bytes
                 ' before a zero byte.
-                mDownloadData_Global.ErrorMessage = "   異常狀況 : 資料檔內容異常!!" & vbNewLine &
-                                                    "   依下列說明處置" & vbNewLine &
-                                                    "    a. 請輸入正確版本檔案." & vbNewLine &
-                                                    "    b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbNewLine &
-                                                    "    c. 向經銷商索取正確之資料檔." & vbNewLine &
-                                                    "    d. 上本公司網站下載正確之資料檔."
+                mDownloadData_Global.ErrorMessage = gcsz_Message_LoadData_Error_AbnormalFileData
             ElseIf ex.Message = "Tool Version" Then '版本不符
-                mDownloadData_Global.ErrorMessage = "   異常狀況 : 本連線程式版本與資料檔不符!!" & vbNewLine &
-                                                    "   依下列說明處置" & vbNewLine &
-                                                    "    a. 請輸入正確版本檔案." & vbNewLine &
-                                                    "    b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbNewLine &
-                                                    "    c. 向經銷商索取正確之資料檔." & vbNewLine &
-                                                    "    d. 上本公司網站下載正確之資料檔."
+                mDownloadData_Global.ErrorMessage = gcsz_Message_LoadData_Error_IncorrectToolVersion
             ElseIf ex.Message = "File Nofound" OrElse IsNothing(vBinReader) Then
                 '檔案無法開啟
-                mDownloadData_Global.ErrorMessage = "   異常狀況 : 無法開啟檔案!!" & vbNewLine &
-                                                    "   依下列說明處置" & vbNewLine &
-                                                    "    a.請輸入正確檔案路徑及檔名" & vbNewLine &
-                                                    "    b.使用<瀏覽>按鍵協助您選取正確檔案"
+                mDownloadData_Global.ErrorMessage = gcsz_Message_LoadData_Error_FileNotFound
             ElseIf ex.Message = "Tool Version" Then
-                mDownloadData_Global.ErrorMessage = "   異常狀況 : 本連線程式版本與資料檔不符!!" & vbNewLine &
-                                                    "   依下列說明處置" & vbNewLine &
-                                                    "    a. 請輸入正確版本檔案." & vbNewLine &
-                                                    "    b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbNewLine &
-                                                    "    c. 向經銷商索取正確之資料檔." & vbNewLine &
-                                                    "    d. 上本公司網站下載正確之資料檔."
+                mDownloadData_Global.ErrorMessage = gcsz_Message_LoadData_Error_IncorrectToolVersion
             ElseIf ex.Message = "AbnormalFileData" OrElse Not IsNothing(vBinReader) Then
-                mDownloadData_Global.ErrorMessage = "   異常狀況 : 資料檔內容異常!!" & vbNewLine &
-                                                    "   依下列說明處置" & vbNewLine &
-                                                    "    a. 請輸入正確版本檔案." & vbNewLine &
-                                                    "    b. 使用<瀏覽>按鍵協助您選取正確版本檔案." & vbNewLine &
-                                                    "    c. 向經銷商索取正確之資料檔." & vbNewLine &
-                                                    "    d. 上本公司網站下載正確之資料檔."
+                mDownloadData_Global.ErrorMessage = gcsz_Message_LoadData_Error_AbnormalFileData
             End If
 
         Finally
@@ -245,12 +222,11 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 UnloadMode <> CloseReason.TaskManagerClosing And
                 m_LinkOperation Then
             ' 在特定的作業中, 予以攔截
-            If MsgBox("GPS的資料更新作業中,您確定要離開本程式嗎?",
+            If MsgBox(gcsz_WouldYouEndProgram,
                             MsgBoxStyle.Exclamation + MsgBoxStyle.YesNo) =
                             MsgBoxResult.Yes Then
 
-                MsgBox("    資料傳送中被取消!! " & vbNewLine & vbNewLine &
-                                " GPS序號表設定記錄可能不正確",
+                MsgBox(gcsz_UserExitMessage,
                                 MsgBoxStyle.Exclamation, Nothing)
                 ' Closing goes ahead after warning that the unit's serial table record may be
                 ' wrong.
@@ -310,34 +286,34 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
 
     Private Sub SetupPageFaceDisplayInformation()
-        Me.Text = "GPS 資料更新(VBN2)"
+        Me.Text = gcsz_App_Caption
 
-        Label1(5).Text = "傳輸埠(COM #)"
-        Label1(0).Text = "資料檔名"
-        cmdAutoCommPortScan.Text = "自動掃描"
-        cmdHelloDevice.Text = "連結測試"
-        cmdExit.Text = "離    開"
-        cmdBrowser.Text = "瀏覽"
-        cmdDownLoadStart.Text = "開始傳送"
+        Label1(5).Text = gcsz_Label_AutoScanPort
+        Label1(0).Text = gcsz_Label_FilePathName
+        cmdAutoCommPortScan.Text = gcsz_Button_AutoScan
+        cmdHelloDevice.Text = gcsz_Button_PortTest
+        cmdExit.Text = gcsz_Button_Exit
+        cmdBrowser.Text = gcsz_Button_Browser
+        cmdDownLoadStart.Text = gcsz_Button_DownLoad
 
-        ToolTip1.SetToolTip(cmdAutoCommPortScan, "自動掃描傳輸埠(1 ~ 16)")
-        ToolTip1.SetToolTip(cmdHelloDevice, "與 GPS 連線測試")
-        ToolTip1.SetToolTip(cmdExit, "離開本程式")
-        ToolTip1.SetToolTip(cmdBrowser, "GPS 更新檔案選定")
-        ToolTip1.SetToolTip(cmdDownLoadStart, "開始傳送資至 GPS")
-        ToolTip1.SetToolTip(ComboComPort, "傳輸埠選定")
-        ToolTip1.SetToolTip(txtFileName, "GPS 更新檔案名稱")
-        ToolTip1.SetToolTip(lsbxDownloadInformation, "GPS 及資料檔相關資訊顯示區")
-        ToolTip1.SetToolTip(txtMessage, "操作指示或結果之資訊顯示區")
-        ToolTip1.SetToolTip(progbDownloadProgress, "傳送進度表")
+        ToolTip1.SetToolTip(cmdAutoCommPortScan, gcsz_ToolTipTxt_Button_AutoScan)
+        ToolTip1.SetToolTip(cmdHelloDevice, gcsz_ToolTipTxt_Button_PortTest)
+        ToolTip1.SetToolTip(cmdExit, gcsz_ToolTipTxt_Button_Exit)
+        ToolTip1.SetToolTip(cmdBrowser, gcsz_ToolTipTxt_Button_Browser)
+        ToolTip1.SetToolTip(cmdDownLoadStart, gcsz_ToolTipTxt_Button_DownLoad)
+        ToolTip1.SetToolTip(ComboComPort, gcsz_ToolTipTxt_Combo_ComboComPort)
+        ToolTip1.SetToolTip(txtFileName, gcsz_ToolTipTxt_Text_FileName)
+        ToolTip1.SetToolTip(lsbxDownloadInformation, gcsz_ToolTipTxt_Text_DownloadInfo)
+        ToolTip1.SetToolTip(txtMessage, gcsz_ToolTipTxt_Label_Message)
+        ToolTip1.SetToolTip(progbDownloadProgress, gcsz_ToolTipTxt_Progress)
 
         lsbxDownloadInformation.Items.Clear()
-        lsbxDownloadInformation.Items.Add("檔 案 資 料 版 本  :")
-        lsbxDownloadInformation.Items.Add("GPS   資 料 版 本  :")
-        lsbxDownloadInformation.Items.Add("GPS   序          號 :")
-        lsbxDownloadInformation.Items.Add("GPS   程 式 版 本  :")
-        lsbxDownloadInformation.Items.Add("GPS   紀 錄 報 告  :")
-        lsbxDownloadInformation.Items.Add("資料下載授權期限:")
+        lsbxDownloadInformation.Items.Add(gcsz_ListBox_Line_1)
+        lsbxDownloadInformation.Items.Add(gcsz_ListBox_Line_2)
+        lsbxDownloadInformation.Items.Add(gcsz_ListBox_Line_3)
+        lsbxDownloadInformation.Items.Add(gcsz_ListBox_Line_4)
+        lsbxDownloadInformation.Items.Add(gcsz_ListBox_Line_5)
+        lsbxDownloadInformation.Items.Add(gcsz_ListBox_Line_6)
 
     End Sub
     Private Sub RelessResource()
@@ -457,11 +433,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
         If vMessage = Nothing Then
             Call ShowDownLoadMessage_Abnormal(
-                                        "   異常狀況 : (運作異常)!!" & vbNewLine &
-                                        "   依下列說明處置" & vbNewLine &
-                                        "    a. 拔除連結線並等待5秒後,再重新插上連結線." & vbNewLine &
-                                        "    b. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbNewLine &
-                                        "    c. 使用<開始傳送>按鍵重新執行資料更新.")
+                                        gcsz_Message_ExceptToReady_Error_Message)
         Else
             Call ShowDownLoadMessage_Abnormal(vMessage)
         End If
@@ -476,17 +448,11 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                                      Optional ByRef vMessage As String = Nothing)
 
         If vMessage = Nothing Then
-            Call ShowDownLoadMessage_Abnormal("   異常狀況 : GPS沒有回應!!" & vbNewLine &
-                                                    "    請依下列說明處置" & vbNewLine &
-                                                    "    a. 檢查連結線是否確實插入妥當, 並等待至GPS指示燈連續閃動." & vbNewLine &
-                                                    "    b. GPS可能剛開機, 但尚未備妥(GPS指示燈恆亮10秒), 請稍後再重試." & vbNewLine &
-                                                    "    c. 若先前因資料更新失敗, 請拔除連結線並等待5秒後,再重新插上連結線." & vbNewLine &
-                                                    "    d. 檢查連結線確實插入妥當, 並等待至GPS方向指示燈旋轉閃動." & vbNewLine &
-                                                    "    e. 使用<自動掃描>按鍵重新連結GPS.")
+            Call ShowDownLoadMessage_Abnormal(gcsz_Message_NormalTimeout_Error_Message)
         Else
             Call ShowDownLoadMessage_Abnormal(vMessage)
         End If
-        Call MsgBox("異常執行狀況 : GPS沒有回應!!", MsgBoxStyle.Critical)
+        Call MsgBox(gcsz_MsgBox_NormalTimeout_Error_Message, MsgBoxStyle.Critical)
         Call SetToNewStatsMachine(vNewStats)
 
 
@@ -626,7 +592,7 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
 
 
                     Call ResetUnitDeviceInformationDisplay()
-                    Call ShowDownLoadMessage_Normal("自動掃描中請稍候 !!")
+                    Call ShowDownLoadMessage_Normal(gcsz_Message_AutoScan_Prepare)
                     ' Every scan starts at index 0 with a fresh retry count.
                     stm_AutoScanRetryCounter = 0
                     stm_AutoScanCommPortNo = 0
