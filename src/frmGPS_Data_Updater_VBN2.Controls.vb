@@ -447,9 +447,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 If Value Then
                     ' 先停止
                     timAutoRunning.Stop()
-                    ' The timer is stopped at this point, so assigning Interval here does not
-                    ' start it.
-                    timAutoRunning.Interval = timAutoRunning.Interval
                     ' 再啓動
                     stm_AutoRunningTimerStartesFlag = True
                     ' The flag is set before the timer is enabled so that the first tick passes

@@ -265,7 +265,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
             Throw ex
         End Try
 
-        Exit Sub
 
     End Sub
 	'*****************************************************************************
@@ -418,7 +417,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
             Throw ex
         End Try
 
-        Exit Sub
 
     End Sub
 
@@ -462,7 +460,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 '--------------------------------------------------------------------------
         End Select
 
-        Exit Sub
 
     End Sub
 

@@ -2,8 +2,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
     Inherits System.Windows.Forms.Form
     Public Delegate Sub Delegate_NewMessage(ByVal vResponseMessage As clsComm_SerPort.udtResponseMessage)
 
-#Region "private variable"
-#End Region
 
 
     Private Enum PrepareDownLoadUnitSts
@@ -106,7 +104,6 @@ ErrHand:
                                 clsLinkUnit.SubGroupPattern.enuPtnCodeUCfigQueuyFIG3
                 ' 沒有回應資料,所以不必處理
                 wrtLinkUnit.SubGroupTypeCode = vSubPattern
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeUDataQueuyDataPGM, _
                 clsLinkUnit.SubGroupPattern.enuPtnCodeUDataQueuyDataRAM, _
@@ -115,7 +112,6 @@ ErrHand:
                 wrtLinkUnit.SubGroupTypeCode = vSubPattern      ' 設定自屬元件的Pattern
                 wrtLinkUnit.Address = vAddress
                 wrtLinkUnit.QueuyDataSize = vSize
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1Hello_Ext
                 ' Newer data: each security table byte is XORed with the CRC of the handshake
@@ -155,17 +151,14 @@ ErrHand:
                     wrtLinkUnit.SubGroupTypeCode = vSubPattern  ' 設定自屬元件的Pattern
                     wrtLinkUnit.DataTable = mclsRandom.SecurityTable
                 End If
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1Hello
                 wrtLinkUnit.SubGroupTypeCode = vSubPattern  ' 設定自屬元件的Pattern
                 wrtLinkUnit.DataTable = mclsRandom.SecurityTable
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1SetSupervisor
                 wrtLinkUnit.SubGroupTypeCode = vSubPattern  ' 設定自屬元件的Pattern
                 wrtLinkUnit.DataTable = mduGlobalModule.SupervisorByteArray()
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1SSecurity1
                 ' 傳送 安全密碼1
@@ -180,7 +173,6 @@ ErrHand:
                 vSourceData(0) = wrtCRCSum.mCRCSum16Hi
                 vSourceData(1) = wrtCRCSum.mCRCSum16Low
                 wrtLinkUnit.DataTable = vSourceData
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1SSecurity2
                 ' 傳送 安全密碼2
@@ -194,7 +186,6 @@ ErrHand:
                 ' Array.Copy throws.
                 Array.Copy(vSourceData, 4, vTargetData, 0, 4)
                 wrtLinkUnit.DataTable = vTargetData
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1SetLecenseDate
                 wrtLinkUnit.SubGroupTypeCode = vSubPattern      ' 設定自屬元件的Pattern
@@ -203,7 +194,6 @@ ErrHand:
                 Else                                                            ' 使用  舊版計算
                     wrtLinkUnit.DataTable = PrepareLicenseByteArray_Old(mUnitConfig1.LicenseDate)
                 End If
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeDDataSetDataFCB
                 ' 將資料反應到電路版內
@@ -219,12 +209,10 @@ ErrHand:
                 vTargetData(0) = vDataSize
                 Array.Copy(vNormalStatusMachineParm.DownDataUnit.DownLoadData, 0, vTargetData, 1, vDataSize)
                 wrtLinkUnit.DataTable = vTargetData
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1ForceNull
                 wrtLinkUnit.SubGroupTypeCode = vSubPattern      ' 設定自屬元件的Pattern
                 wrtLinkUnit.DataTable = mduConfigGlobal.mUnitConfigBase.ForceNullBytes
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeDDataSetDataRAM, _
             clsLinkUnit.SubGroupPattern.enuPtnCodeDDataSetDataEEP, _
@@ -240,15 +228,12 @@ ErrHand:
                 ReDim vWrtData(wrtLinkUnit.QueuyDataSize - 1)
                 Array.Copy(vData, 0, vWrtData, 0, wrtLinkUnit.QueuyDataSize)
                 wrtLinkUnit.DataTable = vWrtData
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD1SetAllLecenseDate
                 wrtPatternData = False
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeCMD2QHSKId
                 wrtPatternData = False
-                Exit Select
 
             Case clsLinkUnit.SubGroupPattern.enuPtnCodeDCfigSetFIG1, _
             clsLinkUnit.SubGroupPattern.enuPtnCodeDCfigSetFIG2, _
@@ -256,11 +241,9 @@ ErrHand:
             clsLinkUnit.SubGroupPattern.enuPtnCodeDDataSetDataPGM
                 ' 將設定值寫入到電路版
                 wrtPatternData = False
-                Exit Select
 
             Case Else
                 wrtPatternData = False
-                Exit Select
         End Select
         If wrtPatternData = False Then
             wrtLinkUnit = Nothing

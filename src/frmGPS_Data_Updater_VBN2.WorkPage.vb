@@ -149,8 +149,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
             ElseIf ex.Message = "File Nofound" OrElse IsNothing(vBinReader) Then
                 '檔案無法開啟
                 mDownloadData_Global.ErrorMessage = gcsz_Message_LoadData_Error_FileNotFound
-            ElseIf ex.Message = "Tool Version" Then
-                mDownloadData_Global.ErrorMessage = gcsz_Message_LoadData_Error_IncorrectToolVersion
             ElseIf ex.Message = "AbnormalFileData" OrElse Not IsNothing(vBinReader) Then
                 mDownloadData_Global.ErrorMessage = gcsz_Message_LoadData_Error_AbnormalFileData
             End If
@@ -573,8 +571,6 @@ Partial Friend Class frmGPS_Data_Updater_VBN2
                 Case envWorkingEvent.enuAutoRunningTimer
                     Call CritialLock(False)
 
-                    If AutoRunning Then '自動作業中
-                    End If
                 Case envWorkingEvent.enuAutoScanRequest
                     If chkComLock.CheckState = CheckState.Checked Then
                         ' Must be read before the list is refilled, since Items.Clear drops the

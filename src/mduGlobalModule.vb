@@ -381,7 +381,7 @@ CmdLineError:
         Next
         HiSum = uchCRCHi
         LowSum = uchCRCLo
-        CRC16_2 = IIf((HiSum Or LowSum) = 0, True, False)
+        CRC16_2 = ((HiSum Or LowSum) = 0)
 
         Exit Function
         '//----------------
@@ -616,7 +616,7 @@ ExitSection:
     Public Function GetBitField(ByVal vOrgByte As Byte, ByVal vBitPattern As Byte) As Boolean
         ' True only when every bit of vBitPattern is set in vOrgByte; a pattern of 0 is always
         ' True.
-        GetBitField = IIf((vOrgByte And vBitPattern) = vBitPattern, True, False)
+        GetBitField = ((vOrgByte And vBitPattern) = vBitPattern)
     End Function
     '    Set Bit Status
     Public Function SetBitField(ByVal vOrgByte As Byte, ByVal vBitFlag As Boolean, _
@@ -697,7 +697,7 @@ ExitSection:
     ''' Same rule as CRC16_2: a run that included the trailing CRC bytes leaves both bytes zero.
     ''' </summary>
     Public Function Sum_OK(ByRef vCRCSum16 As stCRC16) As Boolean
-        Sum_OK = IIf((vCRCSum16.mCRCSum16Low Or vCRCSum16.mCRCSum16Hi) = 0, True, False)
+        Sum_OK = ((vCRCSum16.mCRCSum16Low Or vCRCSum16.mCRCSum16Hi) = 0)
     End Function
     '    ' 取得 Checksum 結果
     Public Function GetIntelTableSum(ByRef vOrgByte() As Byte, Optional ByVal vSize As Integer = -1) As Byte
